@@ -1,0 +1,464 @@
+Imports Dart.PowerTCP.SecureMail
+Imports System.ComponentModel
+
+
+Partial Public Class clsMailCreate
+    Implements IDisposable
+
+#Region "変数宣言"
+    Private _cHinagata As clsHinagata
+    Public Property cHinagata() As clsHinagata
+        Get
+            Return Me._cHinagata
+        End Get
+        Set(ByVal Value As clsHinagata)
+            Me._cHinagata = Value
+        End Set
+    End Property
+    Private _cIniString As clsIniString
+    Public Property cIniString() As clsIniString
+        Get
+            Return Me._cIniString
+        End Get
+        Set(ByVal Value As clsIniString)
+            Me._cIniString = Value
+        End Set
+    End Property
+    Private _cSendData As clsSendData
+    Public Property cSendData() As clsSendData
+        Get
+            Return Me._cSendData
+        End Get
+        Set(ByVal Value As clsSendData)
+            Me._cSendData = Value
+        End Set
+    End Property
+    Private _cLog As clsLog
+    Public Property cLog() As clsLog
+        Get
+            Return Me._cLog
+        End Get
+        Set(ByVal Value As clsLog)
+            Me._cLog = Value
+        End Set
+    End Property
+    Private ResultWrite As clsLog
+    Private oFixedKey As clsFixedKey = Nothing
+
+    '【エディション記号】
+    Public Const Edition_Symbol As String = "B"
+
+#End Region
+
+#Region "イベント"
+    Public Event ProgressZero As ProgressZeroEventHandler
+    Public Event ProgressChange As ProgressChangeEventHandler
+    Public Event CustSendChange As CustSendChangeEventHandler
+
+    Private SendWait As Boolean     ' 非同期用最中フラグ
+    Private SendResult As Boolean   ' 非同期結果用
+#End Region
+
+
+#Region "定数定義"
+    '------------------------------------------------------------------------------------------------------ 
+    'テンプレート内の文字
+    Private Const FIXED_KEY_TITLE As String = "[[ %物件情報タイトル% ]]"
+    Private Const FIXED_KEY_REQEST As String = "[[ %希望条件% ]]"
+    Private Const FIXED_KEY_PARTS As String = "[[ %物件情報% ]]"
+    Private Const FIXED_KEY_PARTS_HEADBACK_COLOR As String = "[[ %物件情報ヘッダ背景色% ]]"
+    Private Const FIXED_KEY_PARTS_BACK_COLOR As String = "[[ %物件情報背景色% ]]"
+    Private Const FIXED_KEY_REQ_HEADBACK_COLOR As String = "[[ %希望条件ヘッダ背景色% ]]"
+    Private Const FIXED_KEY_REQ_BACK_COLOR As String = "[[ %希望条件背景色% ]]"
+    Private Const FIXED_KEY_PARTS_HEADFONT_COLOR As String = "[[ %物件情報ヘッダ文字色% ]]"
+    Private Const FIXED_KEY_PARTS_FONT_COLOR As String = "[[ %物件情報文字色% ]]"
+    Private Const FIXED_KEY_REQ_HEADFONT_COLOR As String = "[[ %希望条件ヘッダ文字色% ]]"
+    Private Const FIXED_KEY_REQ_FONT_COLOR As String = "[[ %希望条件文字色% ]]"
+    Private Const FIXED_KEY_MAIL As String = "[[ %自メールアドレス% ]]"
+    Private Const FIXED_KEY_BUKKENNO As String = "[[ %物件番号チェック% ]]"
+    Private Const FIXED_KEY_SEND As String = "[[ %送信ボタン% ]]"
+    Private Const FIXED_KEY_SEND_FORM As String = "[[ %送信フォーム% ]]"
+    Private Const FIXED_KEY_ENSEN_HEADER As String = "[[ %沿線名ヘッダ% ]]"
+    Private Const FIXED_KEY_EKI_HEADER As String = "[[ %駅名ヘッダ% ]]"
+    Private Const FIXED_KEY_NUM_HEADER As String = "[[ %物件番号ヘッダ% ]]"
+    Private Const FIXED_KEY_NEAR_HEADER As String = "[[ %最寄施設ヘッダ% ]]"
+    Private Const FIXED_KEY_SYOUSAI_HEADER As String = "[[ %詳細リンクヘッダ% ]]"
+    Private Const FIXED_KEY_SYOUSAI_LINK As String = "[[ %詳細リンク% ]]"
+    Private Const FIXED_KEY_DYN_HEADER As String = "[[ %動的リンクヘッダ% ]]"
+    Private Const FIXED_KEY_DYN_LINK As String = "[[ %動的リンク% ]]"
+    Private Const FIXED_KEY_SMF_HEADER As String = "[[ %スマートフォンリンクヘッダ% ]]"
+    Private Const FIXED_KEY_SMF_LINK As String = "[[ %スマートフォンリンク% ]]"
+    Private Const FIXED_KEY_ADDRESS As String = "[[ %住所1+2% ]]"
+    Private Const FIXED_KEY_NEARFACILIITIES As String = "[[ %最寄施設% ]]"
+    Private Const FIXED_KEY_LAYOUT As String = "[[ %間取内容% ]]"
+    Private Const FIXED_KEY_BEFOREPAY As String = "[[ %変更前賃料% ]]"
+    Private Const FIXED_KEY_DELIVERY As String = "[[ %引渡時期年月% ]]"
+    Private Const FIXED_KEY_VEHICLE_RESTRICTION As String = "[[ %車両制限% ]]"
+
+    Private Const FIXED_KEY_REQ_ITEM As String = "[[ %希望種目% ]]"
+    Private Const FIXED_KEY_REQ_RAILWAY As String = "[[ %希望沿線名% ]]"
+    Private Const FIXED_KEY_REQ_STATION As String = "[[ %希望駅名% ]]"
+    Private Const FIXED_KEY_REQ_BUS As String = "[[ %希望バス% ]]"
+    Private Const FIXED_KEY_REQ_WALK As String = "[[ %希望徒歩距離% ]]"
+    Private Const FIXED_KEY_REQ_ADDRESS As String = "[[ %希望住所% ]]"
+    Private Const FIXED_KEY_REQ_PAY As String = "[[ %希望賃料% ]]"
+    Private Const FIXED_KEY_REQ_TUBOPAY As String = "[[ %希望坪賃料% ]]"
+    Private Const FIXED_KEY_REQ_KAI As String = "[[ %希望階数% ]]"
+    Private Const FIXED_KEY_REQ_TYPE As String = "[[ %希望タイプ% ]]"
+    Private Const FIXED_KEY_REQ_MADORI As String = "[[ %希望間取% ]]"
+    Private Const FIXED_KEY_REQ_AREA As String = "[[ %希望面積% ]]"
+    Private Const FIXED_KEY_REQ_YEARSOFOLD As String = "[[ %希望築年月% ]]"
+    Private Const FIXED_KEY_REQ_SYOUGAKU As String = "[[ %希望小学校区% ]]"
+    Private Const FIXED_KEY_REQ_CHUUGAKU As String = "[[ %希望中学校区% ]]"
+    Private Const FIXED_KEY_REQ_WALK_HEADER As String = "[[ %希望徒歩距離ヘッダ% ]]"
+    Private Const FIXED_KEY_REQ_RANK As String = "[[ %希望区分% ]]"
+
+    '------------------------------------------------------------------------------------------------------ 
+    '物件用
+    Private Const S_KYOJUU As Long = &H0&               '住居
+    Private Const S_ZIGYOU As Long = &H1&               '事業用
+
+    Public Const P_PARKING As Long = &H2&               '駐車場
+
+    'フォルダ設定
+    Private Const PATH_MEMBERS As String = "kaiin"
+    Private Const SyouFilePath As String = "syousai"    '詳細リンク用ファイルの置かれている相対パス
+    Private Const PhHtmlFolder As String = "PhHtml"    '詳細リンク用ファイルの置かれている相対パス
+    Public Const PATH_MAIL As String = "mail"
+
+    Private m_MatchKey() As String
+    ''' <summary>
+    ''' Converts square metres to tsubo: 1 ㎡ is 0.3025 tsubo, so 50 ㎡ × 0.3025 = 15.125 tsubo.
+    ''' </summary>
+    Private Const FUJITUBO As Single = 0.3025      '1坪は3.305785㎡     '0.3025坪　１㎡は1/0.3025坪
+
+#End Region
+
+    Private disposedValue As Boolean ' 重複する呼び出しを検出するには
+
+    ''' <summary>
+    ''' 自動送信を開始します
+    ''' </summary>
+    Public Function StartProc(ByVal sender As BackgroundWorker, ByRef e As DoWorkEventArgs) As Boolean
+#Region "変数定義"
+        ' Walks cnt from 0 to the DtCust row count in row order. For each customer it does the 帯
+        ' send and then the change send, then writes the totals and the per-customer failure
+        ' lists.
+        Dim cnt As Integer = 0
+        Dim ErrCount As Integer = 0
+        Dim ValidationCount As Integer = 0
+        Dim SuccCount As Integer = 0
+#End Region
+        Dim ErrValidationCount As Integer = 0
+        Dim SucMailCount As Integer = 0
+        Dim ErrMailCount As Integer = 0
+        Dim ReValidationCount As Integer = 0
+        Dim ReErrValidationCount As Integer = 0
+        Dim ReSucMailCount As Integer = 0
+        Dim ReErrMailCount As Integer = 0
+
+        Dim NoPc As Integer = 0
+
+        Dim ErrCellular As Integer = 0                  '携帯のみ失敗
+        Dim ReErrCellular As Integer = 0                '携帯のみ変更送信失敗
+
+        Dim ErrLevel As clsMailCreate.ErrLevel = clsMailCreate.ErrLevel.NoErr
+
+        Try
+
+            '送信結果用ログ作成
+            ResultWrite = New clsLog("SendResult.txt", True)
+            ' Holds one row per failed or skipped send. タイプ is 0 for no address, 1 for the 帯 send
+            ' and 2 for the change send. 理由 is -1 for no address, otherwise one of the codes set
+            ' in the Select Case blocks. The Select filters below depend on these column names and
+            ' values.
+            Dim dtResult As DataTable = New DataTable
+            dtResult.Columns.Add("顧客番号", GetType(Integer))
+            dtResult.Columns.Add("氏名", GetType(String))
+            dtResult.Columns.Add("タイプ", GetType(Integer))
+            dtResult.Columns.Add("理由", GetType(Integer))
+            Dim drs() As DataRow
+
+            ' The total is raised first. ProgressChange then reports cnt against the same total
+            ' after every finished customer, including those without an address.
+            RaiseEvent ProgressZero(cSendData.DtCust.Rows.Count)
+
+            For Each row As DataRow In cSendData.DtCust.Rows
+
+                'キャンセル要求の確認
+                If (sender.CancellationPending) Then
+                    cLog.WriteLog("【StartProc】" & "キャンセル要求")
+                    ResultWrite.WriteResult("キャンセル要求がありました", True)
+                    'キャンセル要求がきていればキャンセルをTrueにして中止
+                    e.Cancel = True
+                    Exit For
+                End If
+
+                ResultWrite.WriteResult("顧客番号[" & row("顧客番号").ToString & "] 氏名[" & row("氏名").ToString & "]", True)
+
+                'email設定があるか
+                Dim SendMail As Boolean = False
+                ' Flag columns are read with CBool even when the address is blank, because And and
+                ' Or do not short-circuit. A DBNull flag therefore throws, and the outer Catch
+                ' ends the whole run. One of the three PC slots with a non-blank address and its
+                ' flag set is enough.
+                If (row("Email").ToString.Trim <> "" And CBool(row("Email送信"))) _
+                        Or (row("Email2").ToString.Trim <> "" And CBool(row("Email送信2"))) _
+                        Or (row("Email3").ToString.Trim <> "" And CBool(row("Email送信3"))) Then
+                    SendMail = True
+                    ResultWrite.WriteResult("Emailアドレス有", True)
+                Else
+                    ResultWrite.WriteResult("Emailアドレス無", True)
+                End If
+
+                '携帯email設定があるか
+                Dim SendCellular As Boolean = False
+                ' The same rule applies to the three mobile slots. A DBNull flag here also aborts
+                ' the run.
+                If (row("携帯Email").ToString.Trim <> "" And CBool(row("携帯送信"))) _
+                        Or (row("携帯Email2").ToString.Trim <> "" And CBool(row("携帯送信2"))) _
+                                            Or (row("携帯Email3").ToString.Trim <> "" And CBool(row("携帯送信3"))) Then
+                    SendCellular = True
+                    ResultWrite.WriteResult("携帯アドレス有", True)
+                Else
+                    ResultWrite.WriteResult("携帯アドレス無", True)
+                End If
+
+                'メールアドレスか携帯アドレスがあれば
+                If SendMail Or SendCellular Then
+                    RaiseEvent CustSendChange(row("氏名").ToString)
+
+                    '帯送信があれば
+                    If cIniString.Config.SendCategory0 = 1 Then
+                        'メール作成
+                        ErrLevel = CreateMailSend(row, SendMail, SendCellular, 0)
+                        ' NoErr counts once as a PC success and once as a mobile success. PcOnly
+                        ' and PhOnly count only their own side. The reason codes follow the
+                        ' summary labels: 1 is a data update error after sending, 2 a send
+                        ' failure, 3 no data to send, and 6 means PC sent but mobile failed.
+                        ' ValidationCount is reported as the send failure total and ErrMailCount
+                        ' as the data update error total.
+                        Select Case ErrLevel
+                            Case clsMailCreate.ErrLevel.NoErr
+                                SuccCount += 1
+                                SucMailCount += 1
+                            Case clsMailCreate.ErrLevel.DataErr
+                                ErrMailCount += 1
+                                ' CInt throws on a non-numeric customer number. That exception
+                                ' ends StartProc before any summary log or DB total is written.
+                                dtResult.Rows.Add(CInt(row("顧客番号").ToString), row("氏名").ToString, 1, 1)
+                            Case clsMailCreate.ErrLevel.ServerErr
+                                ValidationCount += 1
+                                dtResult.Rows.Add(CInt(row("顧客番号").ToString), row("氏名").ToString, 1, 2)
+                            Case clsMailCreate.ErrLevel.NoSend
+                                ErrValidationCount += 1
+                                dtResult.Rows.Add(CInt(row("顧客番号").ToString), row("氏名").ToString, 1, 3)
+                            Case clsMailCreate.ErrLevel.PcOnly
+                                SuccCount += 1
+                            Case clsMailCreate.ErrLevel.PhOnly
+                                SucMailCount += 1
+                            Case clsMailCreate.ErrLevel.ErrCellular
+                                SuccCount += 1
+                                ErrCellular += 1
+
+                                dtResult.Rows.Add(CInt(row("顧客番号").ToString), row("氏名").ToString, 1, 6)
+                        End Select
+                    End If
+
+                    'キャンセル要求の確認
+                    If (sender.CancellationPending) Then
+                        cLog.WriteLog("【StartProc】" & "キャンセル要求")
+                        ResultWrite.WriteResult("キャンセル要求がありました", True)
+                        'キャンセル要求がきていればキャンセルをTrueにして中止
+                        e.Cancel = True
+                        Exit For
+                    End If
+
+
+                    '物件情報がある場合のみ
+                    If (cIniString.Config.SendCategory1 = 1 Or cIniString.Config.SendCategory2 = 1 Or _
+                        cIniString.Config.SendCategory3 = 1 Or cIniString.Config.SendCategory4 = 1) Then
+                        'メール作成
+                        ErrLevel = CreateMailSend(row, SendMail, SendCellular, 1)
+                        ' Same mapping as the 帯 send, but with type 2 and the separate NoPc and Re
+                        ' counters, so the two sends never share totals.
+                        Select Case ErrLevel
+                            Case clsMailCreate.ErrLevel.NoErr
+                                NoPc += 1
+                                ReSucMailCount += 1
+                            Case clsMailCreate.ErrLevel.DataErr
+                                ReErrMailCount += 1
+                                dtResult.Rows.Add(CInt(row("顧客番号").ToString), row("氏名").ToString, 2, 1)
+                            Case clsMailCreate.ErrLevel.ServerErr
+                                ReValidationCount += 1
+                                dtResult.Rows.Add(CInt(row("顧客番号").ToString), row("氏名").ToString, 2, 2)
+                            Case clsMailCreate.ErrLevel.NoSend
+                                ReErrValidationCount += 1
+                                dtResult.Rows.Add(CInt(row("顧客番号").ToString), row("氏名").ToString, 2, 3)
+                            Case clsMailCreate.ErrLevel.PcOnly
+                                NoPc += 1
+                            Case clsMailCreate.ErrLevel.PhOnly
+                                ReSucMailCount += 1
+                            Case clsMailCreate.ErrLevel.ErrCellular
+                                NoPc += 1
+                                ReErrCellular += 1
+                                dtResult.Rows.Add(CInt(row("顧客番号").ToString), row("氏名").ToString, 2, 6)
+                        End Select
+                    End If
+                Else
+                    ErrCount += 1
+
+                    ' Customers with no usable address are counted in ErrCount and listed with
+                    ' type 0 and reason -1. No send is attempted for them.
+                    dtResult.Rows.Add(CInt(row("顧客番号").ToString), row("氏名").ToString, 0, -1)
+                End If
+                cnt += 1
+                RaiseEvent ProgressChange(0, cSendData.DtCust.Rows.Count, cnt)
+            Next
+
+
+
+            ' The detail log, SendResultSimple.txt and the DB entry all use the same counter
+            ' labels. Keep them in step when a counter is added or renamed. Totals count mails per
+            ' send, not customers: a NoErr result adds one to both the PC and the mobile total.
+            cLog.WriteLog("【StartProc】" & _
+                          "[送信対象顧客数：" & cSendData.DtCust.Rows.Count & "]" & _
+                          "[アドレス無：" & ErrCount & "]" & _
+                          "[帯送信成功(PC)：" & SuccCount & "]" & _
+                          "[帯送信成功(携帯)：" & SucMailCount & "]" & _
+                          "[携帯のみ失敗：" & ErrCellular & "]" & _
+                          "[帯送信失敗：" & ValidationCount & "]" & _
+                          "[帯送信データ無：" & ErrValidationCount & "]" & _
+                          "[帯データ更新エラー：" & ErrMailCount & "]" & _
+                          "[変更送信成功(PC)：" & NoPc & "]" & _
+                          "[変更送信成功(携帯)：" & ReSucMailCount & "]" & _
+                          "[携帯のみ失敗：" & ReErrCellular & "]" & _
+                          "[変更送信失敗：" & ReValidationCount & "]" & _
+                          "[変更送信データ無：" & ReErrValidationCount & "]" & _
+                          "[変更データ更新エラー：" & ReErrMailCount & "]")
+
+            Using opw As New clsLog("SendResultSimple.txt", True)
+                opw.WriteResult("[送信対象顧客数　　　：" & cSendData.DtCust.Rows.Count & "]", False)
+                opw.WriteResult("[アドレス無　　　　　：" & ErrCount & "]", False)
+                opw.WriteResult("[帯送信成功(PC)　　　：" & SuccCount & "]", False)
+                opw.WriteResult("[帯送信成功(携帯)　　：" & SucMailCount & "]", False)
+                opw.WriteResult("[携帯のみ失敗　　　　：" & ErrCellular & "]", False)
+                opw.WriteResult("[帯送信失敗　　　　　：" & ValidationCount & "]", False)
+                opw.WriteResult("[帯送信データ無　　　：" & ErrValidationCount & "]", False)
+                opw.WriteResult("[帯データ更新エラー　：" & ErrMailCount & "]", False)
+                opw.WriteResult("[変更送信成功(PC)　　：" & NoPc & "]", False)
+                opw.WriteResult("[変更送信成功(携帯)　：" & ReSucMailCount & "]", False)
+                opw.WriteResult("[携帯のみ失敗　　　　：" & ReErrCellular & "]", False)
+                opw.WriteResult("[変更送信失敗　　　　：" & ReValidationCount & "]", False)
+                opw.WriteResult("[変更送信データ無　　：" & ReErrValidationCount & "]", False)
+                opw.WriteResult("[変更データ更新エラー：" & ReErrMailCount & "]", False)
+            End Using
+
+            ' Each section is written only when it has rows, so an empty category leaves no
+            ' heading in SendResultCust.txt.
+            Using opw As New clsLog("SendResultCust.txt", True)
+                'メールアドレス無
+                drs = Nothing
+                drs = dtResult.Select("理由 = -1")
+                If drs.Length > 0 Then
+                    opw.WriteResult("【メールアドレス無】", False)
+                    For Each dr As DataRow In drs
+                        opw.WriteResult("顧客番号[" & dr("顧客番号").ToString & "]氏名[" & dr("氏名").ToString & "]", False)
+                    Next
+                End If
+                '帯の送信データ無し
+                drs = dtResult.Select("理由 = 3 AND タイプ = 1")
+                If drs.Length > 0 Then
+                    opw.WriteResult("【帯送信データ無】", False)
+                    For Each dr As DataRow In drs
+                        opw.WriteResult("顧客番号[" & dr("顧客番号").ToString & "]氏名[" & dr("氏名").ToString & "]", False)
+                    Next
+                End If
+
+                '帯の送信失敗
+                drs = dtResult.Select("理由 = 2 AND タイプ = 1")
+                If drs.Length > 0 Then
+                    opw.WriteResult("【帯送信失敗】", False)
+                    For Each dr As DataRow In drs
+                        opw.WriteResult("顧客番号[" & dr("顧客番号").ToString & "]氏名[" & dr("氏名").ToString & "]", False)
+                    Next
+                End If
+                '携帯のみ送信失敗
+                drs = dtResult.Select("理由 = 6 AND タイプ = 1")
+                If drs.Length > 0 Then
+                    opw.WriteResult("【携帯のみ帯送信失敗】", False)
+                    For Each dr As DataRow In drs
+                        opw.WriteResult("顧客番号[" & dr("顧客番号").ToString & "]氏名[" & dr("氏名").ToString & "]", False)
+                    Next
+                End If
+
+                '帯の更新データ
+                drs = dtResult.Select("理由 = 1 AND タイプ = 1")
+                If drs.Length > 0 Then
+                    opw.WriteResult("【帯送信後データ更新失敗】", False)
+                    For Each dr As DataRow In drs
+                        opw.WriteResult("顧客番号[" & dr("顧客番号").ToString & "]氏名[" & dr("氏名").ToString & "]", False)
+                    Next
+                End If
+
+                '変更の送信データ無し
+                drs = dtResult.Select("理由 = 3 AND タイプ = 2")
+                If drs.Length > 0 Then
+                    opw.WriteResult("【変更送信データ無】", False)
+                    For Each dr As DataRow In drs
+                        opw.WriteResult("顧客番号[" & dr("顧客番号").ToString & "]氏名[" & dr("氏名").ToString & "]", False)
+                    Next
+                End If
+
+                '変更の送信失敗
+                drs = dtResult.Select("理由 = 2 AND タイプ = 2")
+                If drs.Length > 0 Then
+                    opw.WriteResult("【変更送信失敗】", False)
+                    For Each dr As DataRow In drs
+                        opw.WriteResult("顧客番号[" & dr("顧客番号").ToString & "]氏名[" & dr("氏名").ToString & "]", False)
+                    Next
+                End If
+                '携帯のみ変更送信失敗
+                drs = dtResult.Select("理由 = 6 AND タイプ = 2")
+                If drs.Length > 0 Then
+                    opw.WriteResult("【携帯のみ変更送信失敗】", False)
+                    For Each dr As DataRow In drs
+                        opw.WriteResult("顧客番号[" & dr("顧客番号").ToString & "]氏名[" & dr("氏名").ToString & "]", False)
+                    Next
+                End If
+                '変更の更新データ
+                drs = dtResult.Select("理由 = 1 AND タイプ = 2")
+                If drs.Length > 0 Then
+                    opw.WriteResult("【変更送信後データ更新失敗】", False)
+                    For Each dr As DataRow In drs
+                        opw.WriteResult("顧客番号[" & dr("顧客番号").ToString & "]氏名[" & dr("氏名").ToString & "]", False)
+                    Next
+                End If
+            End Using
+
+            ' Only the four success totals are stored, under UniqueName, and only when Logging is
+            ' 1. Failure counts stay in the text logs.
+            If cIniString.Config.Logging = 1 Then
+                Dim Str As String = cIniString.UniqueName
+                clsDB.LogWrite(Str, "[帯送信成功(PC)：" & SuccCount & "]" & _
+                          "[帯送信成功(携帯)：" & SucMailCount & "]" & _
+                          "[変更送信成功(PC)：" & NoPc & "]" & _
+                          "[変更送信成功(携帯)：" & ReSucMailCount & "]")
+            End If
+
+            If Not sender.CancellationPending = True And e.Cancel = True Then
+                ResultWrite.WriteResult("送信処理途中で終了しています", True)
+
+            End If
+
+            ' True means the loop finished or was cancelled. False means an exception was caught,
+            ' and any summary step after the point of failure was not written.
+            StartProc = True
+        Catch ex As Exception
+            cLog.WriteLog("【StartProc】" & ex.Message.ToString)
+            StartProc = False
+            Exit Try
+        End Try
+    End Function
+
+End Class
