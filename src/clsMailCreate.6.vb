@@ -438,6 +438,9 @@ Partial Public Class clsMailCreate
                     & "' WHERE 顧客番号 = " & CustRow.Item("顧客番号").ToString
 
             blnWrite = clsDB.UpdateData(Cn, strSql)
+            ' CustRow keeps the written history, so a second entry in the same run (帯送信, then
+            ' 変更送信) goes on top of the first instead of replacing it.
+            CustRow.Item("接客履歴") = strHistory & Chr(13) & Chr(10) & CustRow.Item("接客履歴").ToString
 
             Return blnWrite
 

@@ -461,4 +461,120 @@ Partial Public Class clsMailCreate
         End Try
     End Function
 
+    ''' <summary>
+    ''' 1顧客分のメールを作成・送信し、送信後のデータを更新します
+    ''' SendKind 0:帯送信(カテゴリ0)　1:変更送信(SendCategory1～4が1のカテゴリ)
+    ''' </summary>
+    Private Function CreateMailSend(ByVal CustRow As DataRow, ByVal SendMail As Boolean, ByVal SendCellular As Boolean, ByVal SendKind As Integer) As ErrLevel
+        Dim Sent(1) As Boolean          'SendType(0:PC 1:携帯)ごとの送信済
+        Dim Failed(1) As Boolean        'SendType ごとの送信失敗
+        Dim DataErr As Boolean = False
+        Dim SendCategory() As Integer = {cIniString.Config.SendCategory0, cIniString.Config.SendCategory1, cIniString.Config.SendCategory2, _
+                                         cIniString.Config.SendCategory3, cIniString.Config.SendCategory4}
+
+        If oFixedKey Is Nothing Then oFixedKey = New clsFixedKey
+
+        For MailCategory As Integer = IIf(SendKind = 0, 0, 1) To IIf(SendKind = 0, 0, 4)
+            If SendKind = 1 AndAlso SendCategory(MailCategory) <> 1 Then Continue For
+
+            '送信後の更新に使う物件(PCが送信できればPCの物件)
+            Dim DtRecord As DataTable = Nothing
+            For SendType As Integer = 0 To 1
+                If Not IIf(SendType = 0, SendMail, SendCellular) Then Continue For
+                Try
+                    Dim DtEstate As DataTable = GetSendData(CustRow, SendType, MailCategory)
+                    If DtEstate Is Nothing OrElse DtEstate.Rows.Count = 0 Then Continue For
+
+                    Dim Letter() As String = GetLetter(CustRow, SendType, SendKind)
+                    Dim Body As String = Letter(1) & vbCrLf & ReadTemplate(CustRow, DtEstate, SendType, 0, MailCategory) & vbCrLf & Letter(2)
+                    Dim HtmlBody As String = ""
+                    If SendType = 0 AndAlso cHinagata.HtmlTemplates.Matching_c <> "" Then
+                        HtmlBody = ReadTemplate(CustRow, DtEstate, 0, 1, MailCategory)
+                    End If
+
+                    If MailSend(CustRow, Letter(0), Body, HtmlBody, SendType) Then
+                        Sent(SendType) = True
+                        If DtRecord Is Nothing Then DtRecord = DtEstate
+                    Else
+                        Failed(SendType) = True
+                    End If
+                Catch ex As Exception
+                    cLog.WriteLog("【CreateMailSend】" & ex.Message.ToString)
+                    Failed(SendType) = True
+                End Try
+            Next
+
+            If DtRecord IsNot Nothing Then
+                Try
+                    Dim strBukkenNo As String = GetSendBukkenNo(CustRow, DtRecord)
+                    If SendKind = 0 Then
+                        SendDatabase_AddWrite(CustRow, DtRecord)
+                        SendCust_Update(CustRow)
+                        SchedulRequest("最終帯送信日", CustRow("顧客番号").ToString, CustRow("氏名").ToString, strBukkenNo)
+                        UpCustHistory(CustRow, Format(Now, "yyyy/MM/dd") & " 自動帯送信 " & strBukkenNo)
+                    Else
+                        SendDatabase_EditWrite(CustRow, DtRecord, MailCategory)
+                        UpCustHistory(CustRow, Format(Now, "yyyy/MM/dd") & " 自動変更送信 " & strBukkenNo)
+                    End If
+                Catch ex As Exception
+                    cLog.WriteLog("【CreateMailSend】" & ex.Message.ToString)
+                    DataErr = True
+                End Try
+            End If
+        Next
+
+        If DataErr Then Return ErrLevel.DataErr
+        If Sent(0) And Sent(1) Then Return ErrLevel.NoErr
+        If Sent(0) And Failed(1) Then Return ErrLevel.ErrCellular
+        If Sent(0) Then Return ErrLevel.PcOnly
+        If Sent(1) And Not Failed(0) Then Return ErrLevel.PhOnly
+        If Failed(0) Or Failed(1) Then Return ErrLevel.ServerErr
+        Return ErrLevel.NoSend
+    End Function
+
+    ''' <summary>
+    ''' 文面(件名, 本文, 署名)をメールデータベースのテンプレートマスタ・署名マスタから読みます
+    ''' </summary>
+    Private Function GetLetter(ByVal CustRow As DataRow, ByVal SendType As Integer, ByVal SendKind As Integer) As String()
+        Dim Letter() As String = {"", "", ""}
+        Dim TemplateNo As Integer
+        Dim SignatureNo As Integer
+        Dim Cn As OleDb.OleDbConnection = Nothing
+        Dim Dt As DataTable
+
+        With cIniString.Config
+            If SendType = 0 Then
+                TemplateNo = IIf(SendKind = 0, .PcNormalTemplateNo, .PcChangedTemplateNo)
+                SignatureNo = IIf(SendKind = 0, .PcNormalSignatureNo, .PcChangedSignatureNo)
+            Else
+                TemplateNo = IIf(SendKind = 0, .PhNormalTemplateNo, .PhChangedTemplateNo)
+                SignatureNo = IIf(SendKind = 0, .PhNormalSignatureNo, .PhChangedSignatureNo)
+            End If
+        End With
+
+        Try
+            Cn = clsDB.OpenDB(True)
+            Dt = clsDB.GetDataFromSql(Cn, "SELECT 件名, 本文 FROM テンプレートマスタ WHERE 番号 = ?", TemplateNo)
+            If Dt.Rows.Count > 0 Then
+                Letter(0) = Dt.Rows(0)("件名").ToString
+                Letter(1) = Dt.Rows(0)("本文").ToString
+            End If
+            Dt = clsDB.GetDataFromSql(Cn, "SELECT 署名 FROM 署名マスタ WHERE 番号 = ?", SignatureNo)
+            If Dt.Rows.Count > 0 Then
+                Letter(2) = Dt.Rows(0)("署名").ToString
+            End If
+        Finally
+            If Cn IsNot Nothing Then clsDB.CloseDB(Cn)
+        End Try
+
+        Letter(0) = RePlaceDaedFixedKey(Letter(0).Replace(FIXED_KEY_TITLE, CustRow("氏名").ToString))
+        Letter(1) = Letter(1).Replace(FIXED_KEY_TITLE, CustRow("氏名").ToString)
+        If cIniString.Config.CustHopeIn = 1 Then
+            Letter(1) = GetKibouData(Letter(1), KBreadSet(CustRow), 0)
+        Else
+            Letter(1) = RePlaceDaedFixedKey(Letter(1))
+        End If
+        Return Letter
+    End Function
+
 End Class

@@ -75,7 +75,7 @@ Public Class clsSendData : Implements IDisposable
 
             If Cn Is Nothing Then Return False
             '顧客が存在する送信リスト のみ
-            Me.DtCust = clsDB.GetData(Cn, "選択送信リスト INNER JOIN 顧客マスタ" + cIniString.SelectNumString + " ON 顧客マスタ" + cIniString.SelectNumString + ".顧客番号 = 選択送信リスト.顧客番号", "選択送信リスト.顧客番号, 顧客コード, 氏名, Email, Email送信, Email2, Email送信2, Email3, Email送信3, 携帯Email, 携帯送信, 携帯Email2, 携帯送信2, 携帯Email3, 携帯送信3, 担当者, 会社_学校名, 部署名, 役職, 接客履歴")
+            Me.DtCust = clsDB.GetData(Cn, "選択送信リスト INNER JOIN 顧客マスタ" + cIniString.SelectNumString + " ON 顧客マスタ" + cIniString.SelectNumString + ".顧客番号 = 選択送信リスト.顧客番号", "DISTINCT 選択送信リスト.顧客番号, 顧客コード, 氏名, Email, Email送信, Email2, Email送信2, Email3, Email送信3, 携帯Email, 携帯送信, 携帯Email2, 携帯送信2, 携帯Email3, 携帯送信3, 担当者, 会社_学校名, 部署名, 役職, 接客履歴")
             If Me.DtCust Is Nothing Then Return False
             Return True
         Catch ex As Exception

@@ -1,0 +1,85 @@
+' 帯送信 (category 0) and the start of the program.
+Public Class SendTests
+
+    <Fact>
+    Public Sub EmptySendList_StartsReadsSettingsAndReportsZero()
+        ResetData(withSample:=False)
+        Assert.Equal(1, Prepare("A01").cIniString.Config.SenderAccountNo)
+
+        Assert.Equal(0, modMain.Main({"0", "A01", "-n", "-n"}))
+        Assert.Contains("[送信対象顧客数　　　：0]", ReadResult("SendResultSimple.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub MissingDatabase_EndsWithNonZeroCode()
+        ResetData()
+        File.Delete(Path.Combine(Folder, "Data.mdb"))
+
+        Assert.Equal(1, modMain.Main({"0", "A01", "-n", "-n"}))
+    End Sub
+
+    <Fact>
+    Public Sub BandSend_DeliversMailsAndKeepsRecords()
+        ResetData()
+        Using server As New MailServer
+            Assert.Equal(0, RunProgram("A01"))
+
+            ' PC: the letter with the hope conditions, the property list as text and as HTML, in ISO-2022-JP
+            Dim pc = server.MessageTo("yamada@example.com", "新着物件")
+            Assert.Equal("山田太郎様　新着物件のご案内", pc.Subject)
+            Assert.Equal("青空不動産", pc.From.Mailboxes.Single().Name)
+            Assert.Equal("iso-2022-jp", pc.BodyParts.OfType(Of MimeKit.TextPart)().First().ContentType.Charset)
+            Assert.Contains("賃料：\70,000～\130,000、間取：1K～2LDK", pc.TextBody.Replace("〜", "～").Replace(vbLf, ""))
+            Assert.Contains("■グランハイツ 202（B102）", pc.TextBody)
+            Assert.Contains("■メゾン桜 101（B101）", pc.TextBody)
+            Assert.Contains("　賃料　　：85,000円", pc.TextBody)
+            Assert.Contains("青空不動産 新宿店", pc.TextBody)
+            Assert.Contains("<FONT color=""#000000"" size=""2"">B101</FONT>", pc.HtmlBody)
+            Assert.Contains("charset=iso-2022-jp", pc.HtmlBody)
+            ' mobile: text only, its own template; a second flagged PC address goes in To
+            Dim mobile = server.MessageTo("yamada@mobile.example", "新着物件")
+            Assert.Null(mobile.HtmlBody)
+            Assert.Contains("85,000円 1LDK", mobile.TextBody)
+            Assert.Equal(2, server.MessageTo("sato@example.com", "新着物件").To.Count)
+            Assert.DoesNotContain(server.Messages(), Function(m) m.To.ToString().Contains("suzuki"))
+        End Using
+
+        ' each sent mail kept as .eml and as a mail folder row
+        Dim folder As DataTable = Query("Mail", "SELECT GOID, 件名 FROM メールフォルダ WHERE 件名 LIKE '%新着物件%'")
+        Assert.Equal(3, folder.Rows.Count)
+        For Each row As DataRow In folder.Rows
+            Dim eml As String = Path.Combine(TestEnv.Folder, "mail", "送信済フォルダ", row("GOID").ToString() & ".eml")
+            Assert.Equal(row("件名").ToString(), MimeKit.MimeMessage.Load(eml).Subject)
+        Next
+        ' sent properties, last 帯 date and history
+        Assert.Equal(3, Query("Data", "SELECT * FROM 送信済みリスト WHERE 帯送信 = '" & Format(Now, "yy/MM/dd") & "' AND 業者名 IS NOT NULL AND 成約済送信 = 0 AND 物件番号 < 200").Rows.Count)
+        Dim cust As DataTable = Query("Data", "SELECT 最終帯送信日, 接客履歴 FROM 顧客マスタ WHERE 顧客番号 = 1")
+        Assert.Equal(Format(Now, "yyyy/MM/dd"), cust.Rows(0)(0).ToString())
+        Assert.Contains(Format(Now, "yyyy/MM/dd") & " 自動帯送信 102,101", cust.Rows(0)(1).ToString())
+        ' result logs and the database log
+        Dim simple As String = ReadResult("SendResultSimple.txt")
+        Assert.Contains("[帯送信成功(PC)　　　：2]", simple)
+        Assert.Contains("[帯送信成功(携帯)　　：1]", simple)
+        Dim lists As String = ReadResult("SendResultCust.txt")
+        Assert.Contains("【メールアドレス無】" & vbCrLf & "顧客番号[3]氏名[鈴木一郎]", lists)
+        Assert.Contains("【帯送信データ無】" & vbCrLf & "顧客番号[4]氏名[高橋美咲]", lists)
+        Assert.Contains("[帯送信成功(PC)：2]", Query("Data", "SELECT 内容 FROM 送信ログ WHERE 名前 = 'A01'").Rows(0)(0).ToString())
+    End Sub
+
+    <Fact>
+    Public Sub FailedSend_IsListedAndNothingIsRecorded()
+        ResetData()
+        WriteAccount("T0", "SendCategory0=1")
+        PointSmtpAt(FreePort())
+
+        Assert.Equal(0, modMain.Main({"0", "T0", "-n", "-n"}))
+
+        Assert.Contains("【帯送信失敗】" & vbCrLf & "顧客番号[1]氏名[山田太郎]" & vbCrLf & "顧客番号[2]氏名[佐藤花子]", ReadResult("SendResultCust.txt"))
+        Assert.Contains("[帯送信失敗　　　　　：2]", ReadResult("SendResultSimple.txt"))
+        Assert.Equal(0, Query("Mail", "SELECT * FROM メールフォルダ").Rows.Count)
+        Assert.False(Directory.Exists(Path.Combine(TestEnv.Folder, "mail")))
+        Assert.Equal(3, Query("Data", "SELECT * FROM 送信済みリスト").Rows.Count)
+        Assert.Equal(0, Query("Data", "SELECT * FROM 顧客マスタ WHERE 最終帯送信日 IS NOT NULL").Rows.Count)
+    End Sub
+
+End Class
