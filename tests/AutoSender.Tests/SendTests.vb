@@ -6,7 +6,7 @@ Public Class SendTests
         ResetData(withSample:=False)
         Assert.Equal(1, Prepare("A01").cIniString.Config.SenderAccountNo)
 
-        Assert.Equal(0, modMain.Main({"0", "A01", "-n", "-n"}))
+        Assert.Equal(0, RunMain("A01"))
         Assert.Contains("[送信対象顧客数　　　：0]", ReadResult("SendResultSimple.txt"))
     End Sub
 
@@ -15,7 +15,7 @@ Public Class SendTests
         ResetData()
         File.Delete(Path.Combine(Folder, "Data.mdb"))
 
-        Assert.Equal(1, modMain.Main({"0", "A01", "-n", "-n"}))
+        Assert.Equal(1, RunMain("A01"))
     End Sub
 
     <Fact>
@@ -72,7 +72,7 @@ Public Class SendTests
         WriteAccount("T0", "SendCategory0=1")
         PointSmtpAt(FreePort())
 
-        Assert.Equal(0, modMain.Main({"0", "T0", "-n", "-n"}))
+        Assert.Equal(0, RunMain("T0"))
 
         Assert.Contains("【帯送信失敗】" & vbCrLf & "顧客番号[1]氏名[山田太郎]" & vbCrLf & "顧客番号[2]氏名[佐藤花子]", ReadResult("SendResultCust.txt"))
         Assert.Contains("[帯送信失敗　　　　　：2]", ReadResult("SendResultSimple.txt"))
@@ -80,6 +80,41 @@ Public Class SendTests
         Assert.False(Directory.Exists(Path.Combine(TestEnv.Folder, "mail")))
         Assert.Equal(3, Query("Data", "SELECT * FROM 送信済みリスト").Rows.Count)
         Assert.Equal(0, Query("Data", "SELECT * FROM 顧客マスタ WHERE 最終帯送信日 IS NOT NULL").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub PropertyFields_AreFormattedByTheirRules()
+        ResetData()
+        Dim mail As clsMailCreate = Prepare("A01")
+        GetType(clsMailCreate).GetField("oFixedKey", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(mail, New clsFixedKey)
+        Dim keys As String = "[[ %Number% ]]|[[ %賃料% ]]|[[ %階/階迄/階建% ]]|[[ %西暦築年月(築年数)% ]]|[[ %築年数% ]]|[[ %最寄施設% ]]|[[ %礼金% ]]|[[ %HP公開% ]]|[[ %特色% ]]|[[ %面積(坪)% ]]"
+        Dim Fill = Function(bukkenNo As String) As String
+                       CallPrivate(mail, "GetFixedKeyFromText", keys)
+                       Return CStr(CallPrivate(mail, "GetBukkenFieldData", keys, bukkenNo, 1L, 0, 0, 0))
+                   End Function
+        Dim age2015 As Integer = Today.Year - 2015 - If(Today.Month < 4, 1, 0)
+        Dim age1998 As Integer = Today.Year - 1998
+
+        Assert.Equal("B101|85,000円|3／10|2015年04月 ( 築" & age2015 & "年 )|築" & age2015 & "年|西新宿駅より徒歩５分 400m|1ヶ月|公開|オートロック|7.71坪", Fill("101"))
+        ' month 00 is the year only; no bus stop, no feature
+        Assert.Equal("B102|120,000円|2／3|1998年 ( 築" & age1998 & "年 )|築" & age1998 & "年|---|0ヶ月|公開|---|12.1坪", Fill("102"))
+        ' not handled any more: read from T_不要物件
+        Assert.StartsWith("B201|98,000円|---|2008年07月", Fill("201"))
+        ' no such property: the text stays as it was
+        Assert.Equal(keys, Fill("999"))
+    End Sub
+
+    <Fact>
+    Public Sub MailText_WrapsLongLinesAndWidensHalfWidthKana()
+        ResetData()
+        Dim mail As clsMailCreate = Prepare("A01")
+        Dim config = mail.cIniString.Config
+        config.AutoReturn = 10
+        mail.cIniString.Config = config
+
+        Assert.Equal("0123456789" & vbCrLf & "ABCDEFGHIJ" & vbCrLf & "abcde" & vbCrLf & "short",
+                     CallPrivate(mail, "LineChangeSplit", vbCrLf & "0123456789ABCDEFGHIJabcde" & vbCrLf & "short"))
+        Assert.Equal("メゾン・ガーデン 桜 abc", CallPrivate(mail, "ReplacingProhibitionWord", "ﾒｿﾞﾝ･ｶﾞｰﾃﾞﾝ 桜 abc"))
     End Sub
 
 End Class

@@ -83,6 +83,11 @@ Public Module TestEnv
         End Using
     End Function
 
+    ' Main run in this process, as AutoSender.exe 0 <account> -n -n; returns the exit code.
+    Public Function RunMain(ByVal account As String) As Integer
+        Return modMain.Main({"0", account, "-n", "-n"})
+    End Function
+
     ' The program joined as Main joins it, with the account's settings.
     Public Function Prepare(ByVal account As String) As clsMailCreate
         Return modMain.Prepare({"0", account, "-n", "-n"})
