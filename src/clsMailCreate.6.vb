@@ -133,7 +133,7 @@ Partial Public Class clsMailCreate
                                                 ' it later.
                                                 strScheduldate = Format(DateAdd("d", 7 * sPoint, strRuleDate), "yyyy/MM/dd")
 
-                                                If Format(strScheduldate, "dd") <= strDay Then
+                                                If Format(CDate(strScheduldate), "dd") <= strDay Then
 
                                                     strDates = IIf(strDates = "", "", strDates & ",").ToString & strScheduldate
 
