@@ -278,7 +278,7 @@ Partial Public Class clsMailCreate
                     ' Distance wins over walking time: the walk value is used only when
                     ' strDistance is "---". Case 41 picks the header ("徒歩" or "距離") by the same
                     ' test, so the two must stay in step.
-                    Conv_Data = IIf(KibouStruct.strDistance = "---", KibouStruct.strWalk, KibouStruct.strDistance).ToString
+                    Conv_Data = CStr(IIf(KibouStruct.strDistance = "---", KibouStruct.strWalk, KibouStruct.strDistance))
                 Case 31
                     schdata = FIXED_KEY_REQ_ADDRESS
                     Conv_Data = KibouStruct.strAddress

@@ -83,6 +83,23 @@ Public Class SendTests
     End Sub
 
     <Fact>
+    Public Sub BandSend_WithoutHopeRow_LeavesHopeKeysEmpty()
+        ResetData()
+        Execute("Data", "DELETE FROM 顧客希望管理 WHERE 顧客番号 = 2")
+        Using server As New MailServer
+            Assert.Equal(0, RunMain("A01"))
+
+            Dim pc = server.MessageTo("sato@example.com", "新着物件")
+            Assert.Contains("（種目：、沿線：、駅：、賃料：、間取：）", pc.TextBody.Replace(vbLf, ""))
+        End Using
+
+        Assert.Equal(1, Query("Data", "SELECT * FROM 送信済みリスト WHERE 顧客番号 = 2 AND 物件番号 = 103").Rows.Count)
+        Assert.Equal(Format(Now, "yyyy/MM/dd"), Query("Data", "SELECT 最終帯送信日 FROM 顧客マスタ WHERE 顧客番号 = 2").Rows(0)(0).ToString())
+        Assert.Contains("[帯送信成功(PC)　　　：2]", ReadResult("SendResultSimple.txt"))
+        Assert.DoesNotContain("【帯送信失敗】", ReadResult("SendResultCust.txt"))
+    End Sub
+
+    <Fact>
     Public Sub PropertyFields_AreFormattedByTheirRules()
         ResetData()
         Dim mail As clsMailCreate = Prepare("A01")
