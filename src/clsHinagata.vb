@@ -1,5 +1,3 @@
-Imports System.IO
-
 '雛形 (hinagata フォルダのテンプレート、Shift_JIS)
 '  テキスト : Matching_c.txt, Matching_parts.txt, Matching_ph.txt, Matching_parts_ph.txt
 '  HTML     : Matching_c.htm, Matching_parts.htm (無い場合は空文字でテキストのみ送信)

@@ -1,5 +1,3 @@
-Imports System.ComponentModel
-
 '送信状況画面: 顧客の進捗、送信中の顧客名、メール1通の進捗、キャンセル
 Public Class frmProgress
     Inherits Form

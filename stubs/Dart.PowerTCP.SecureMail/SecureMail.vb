@@ -2,13 +2,6 @@
 ' Only the members that AutoSender calls are here; the MIME work and the SMTP/POP3
 ' dialogue are handed on to MimeKit and MailKit. Every text part, plain body, subject and
 ' friendly name goes out in ISO-2022-JP unless a part names another charset.
-Imports System.Collections.ObjectModel
-Imports System.IO
-Imports System.Text
-Imports System.Threading
-Imports MailKit
-Imports MailKit.Security
-Imports MimeKit
 
 Namespace Dart.PowerTCP.SecureMail
 

@@ -3,8 +3,6 @@
 ' framework's, and hands every statement on to SQLite through Mono.Data.Sqlite: the .mdb file
 ' named by "Data Source" is an SQLite database file. Of Access SQL it rewrites only what SQLite
 ' lacks: SELECT TOP n, #date# literals and @@IDENTITY. Only the members AutoSender calls are here.
-Imports System.Text.RegularExpressions
-Imports Mono.Data.Sqlite
 
 Namespace Global.System.Data.OleDb
 

@@ -1,5 +1,3 @@
-Imports System.Windows.Forms
-
 ' The progress window and Cancel.
 Public Class ProgressTests
 

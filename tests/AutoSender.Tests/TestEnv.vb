@@ -1,11 +1,3 @@
-Imports System.Diagnostics
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Reflection
-Imports System.Text
-Imports Mono.Data.Sqlite
-Imports MimeKit
-
 ' The tests share the program's folder (databases, settings, result logs), so they run one at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
