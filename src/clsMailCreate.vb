@@ -43,7 +43,7 @@ Partial Public Class clsMailCreate
         End Set
     End Property
     Private ResultWrite As clsLog
-    Private oFixedKey As clsFixedKey = Nothing
+    Private oFixedKey As clsFixedKey = New clsFixedKey
 
     '【エディション記号】
     Public Const Edition_Symbol As String = "B"
@@ -471,8 +471,6 @@ Partial Public Class clsMailCreate
         Dim DataErr As Boolean = False
         Dim SendCategory() As Integer = {cIniString.Config.SendCategory0, cIniString.Config.SendCategory1, cIniString.Config.SendCategory2, _
                                          cIniString.Config.SendCategory3, cIniString.Config.SendCategory4}
-
-        If oFixedKey Is Nothing Then oFixedKey = New clsFixedKey
 
         For MailCategory As Integer = IIf(SendKind = 0, 0, 1) To IIf(SendKind = 0, 0, 4)
             If SendKind = 1 AndAlso SendCategory(MailCategory) <> 1 Then Continue For

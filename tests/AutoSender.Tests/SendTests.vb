@@ -103,7 +103,6 @@ Public Class SendTests
     Public Sub PropertyFields_AreFormattedByTheirRules()
         ResetData()
         Dim mail As clsMailCreate = Prepare("A01")
-        GetType(clsMailCreate).GetField("oFixedKey", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(mail, New clsFixedKey)
         Dim keys As String = "[[ %Number% ]]|[[ %賃料% ]]|[[ %階/階迄/階建% ]]|[[ %西暦築年月(築年数)% ]]|[[ %築年数% ]]|[[ %最寄施設% ]]|[[ %礼金% ]]|[[ %HP公開% ]]|[[ %特色% ]]|[[ %面積(坪)% ]]"
         Dim Fill = Function(bukkenNo As String) As String
                        CallPrivate(mail, "GetFixedKeyFromText", keys)
