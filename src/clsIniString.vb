@@ -526,9 +526,9 @@ Public Class clsIniString
                 Me._Dyn.Domain = ReadIni("srv", "domain", "", FileName)
                 Me._Dyn.PC_Detail = ReadIni("pc", "detail", "", FileName)
                 Me._Dyn.SMF_Detail = ReadIni("smf", "detail", "", FileName)
-                ' CBool throws on an empty or non-Boolean value, so a missing account key makes
-                ' GetIni return False after all other fields have loaded.
-                Me._Dyn.AccountShow = CBool(ReadIni("account", "account", "", FileName))
+                ' A missing or empty account key means False.
+                Dim strAccount As String = ReadIni("account", "account", "", FileName)
+                Me._Dyn.AccountShow = strAccount <> "" AndAlso CBool(strAccount)
             End If
 
             Return True

@@ -28,7 +28,7 @@ Public Class clsLog
     Public Sub New(ByVal FileName As String, Optional ByVal Delete As Boolean = False)
         ' Creates the file if it is missing, or recreates it empty when Delete is True, then loads
         ' it into LogText. Any exception is swallowed; if the file could not be read, LogText
-        ' stays Nothing and WriteLog will throw.
+        ' stays Nothing, which WriteLog takes as an empty log.
         Try
             'パラメータ指定
             Me.LogFile = FileName
@@ -68,12 +68,12 @@ Public Class clsLog
         strTemp = Me.LogText
 
         ' The newest entry goes first and the text is capped: with 1000 or more pieces, only the
-        ' first 999 are kept behind the new entry and the oldest are dropped.
-        LogArray = strTemp.Split(vbCrLf)
+        ' first 999 lines are kept behind the new entry and the oldest are dropped.
+        LogArray = Split(strTemp, vbCrLf)
         If LogArray.Length >= 1000 Then
             strWrite = strLog & vbCrLf
             For intFor = 0 To 998
-                strWrite = strWrite & LogArray(intFor)
+                strWrite = strWrite & LogArray(intFor) & vbCrLf
             Next
 
         Else

@@ -174,7 +174,7 @@ Partial Public Class clsMailCreate
                 objMail.Parts.Simple.Add(objText)
                 objHtml = New Dart.PowerTCP.SecureMail.MessagePartStream
                 objHtml.Charset = "iso-2022-jp"
-                objText.ContentEncoding = Dart.PowerTCP.SecureMail.ContentEncoding.SevenBit
+                objHtml.ContentEncoding = Dart.PowerTCP.SecureMail.ContentEncoding.SevenBit
                 objHtml.ContentType = "text/html"
                 objHtml.Text = Me.ReplacingProhibitionWord(HtmlBody.Trim)
                 objMail.Parts.Simple.Add(objHtml)
@@ -217,13 +217,13 @@ Partial Public Class clsMailCreate
             RaiseEvent OneMailProgressZero()
             '送信実行
             cLog.WriteLog("【MailSend】[送信実行]")
-            objSmtp.BeginSend(objMail, objMail)
-
-
-            ' BeginSend has already been called here. From this point EndSend is the only place
-            ' that clears SendWait, and SendResult stays True unless EndSend sees an exception.
+            ' Set before BeginSend, because EndSend may run before BeginSend returns. From here
+            ' EndSend is the only place that clears SendWait, and SendResult stays True unless
+            ' EndSend sees an exception.
             Me.SendWait = True
             Me.SendResult = True
+            objSmtp.BeginSend(objMail, objMail)
+
             '送信完了待ち
             Do While Me.SendWait
                 System.Threading.Thread.Sleep(100)

@@ -39,12 +39,12 @@ Partial Public Class clsMailCreate
         strTable2 = ""
 
         ' Each expense group is joined at most once (Exit For), whether its name key, its amount
-        ' key or both appear in the template. These are INNER JOINs, so a property with no row in
-        ' a requested Q_諸費用n yields no row from either table, and the text comes back unchanged.
+        ' key or both appear in the template. These are LEFT JOINs, so a property with no row in
+        ' a requested Q_諸費用n still yields its row, with that group's name and amount empty.
         For key = 0 To UBound(m_MatchKey)
             If (m_MatchKey(key) = "[[ %諸費用名1% ]]" Or m_MatchKey(key) = "[[ %諸費用額1% ]]") Then
                 strTable2 = ",Q_諸費用1.諸費用名1,Q_諸費用1.諸費用額1"
-                strwhere = "INNER JOIN Q_諸費用1 ON T_取扱物件.物件番号 = Q_諸費用1.諸費用物件番号1 "
+                strwhere = "LEFT JOIN Q_諸費用1 ON T_取扱物件.物件番号 = Q_諸費用1.諸費用物件番号1 "
                 Exit For
             End If
         Next
@@ -53,12 +53,12 @@ Partial Public Class clsMailCreate
                 If strwhere <> "" Then
                     ' Each join after the first wraps everything before it in parentheses, so the
                     ' order of these four blocks matters. With keys for groups 1 and 2, the FROM
-                    ' part becomes "(T_取扱物件 INNER JOIN Q_諸費用1 ON ... ) INNER JOIN Q_諸費用2 ON ...".
+                    ' part becomes "(T_取扱物件 LEFT JOIN Q_諸費用1 ON ... ) LEFT JOIN Q_諸費用2 ON ...".
                     strTable = "("
                     strwhere &= ") "
                 End If
                 strTable2 &= ",Q_諸費用2.諸費用名2,Q_諸費用2.諸費用額2 "
-                strwhere &= "INNER JOIN Q_諸費用2 ON T_取扱物件.物件番号 = Q_諸費用2.諸費用物件番号2 "
+                strwhere &= "LEFT JOIN Q_諸費用2 ON T_取扱物件.物件番号 = Q_諸費用2.諸費用物件番号2 "
                 Exit For
             End If
         Next
@@ -69,7 +69,7 @@ Partial Public Class clsMailCreate
                     strwhere &= ") "
                 End If
                 strTable2 &= ",Q_諸費用3.諸費用名3,Q_諸費用3.諸費用額3"
-                strwhere &= "INNER JOIN Q_諸費用3 ON T_取扱物件.物件番号 = Q_諸費用3.諸費用物件番号3 "
+                strwhere &= "LEFT JOIN Q_諸費用3 ON T_取扱物件.物件番号 = Q_諸費用3.諸費用物件番号3 "
                 Exit For
             End If
         Next
@@ -80,7 +80,7 @@ Partial Public Class clsMailCreate
                     strwhere &= ") "
                 End If
                 strTable2 &= ",Q_諸費用4.諸費用名4,Q_諸費用4.諸費用額4"
-                strwhere &= "INNER JOIN Q_諸費用4 ON T_取扱物件.物件番号 = Q_諸費用4.諸費用物件番号4 "
+                strwhere &= "LEFT JOIN Q_諸費用4 ON T_取扱物件.物件番号 = Q_諸費用4.諸費用物件番号4 "
                 Exit For
             End If
         Next
@@ -776,7 +776,7 @@ Partial Public Class clsMailCreate
                                     Case "諸費用額1", "諸費用額2", "諸費用額3", "諸費用額4"
 
                                         'PC/携帯
-                                        rap = IIf(CDbl(.Item(typeName)) <> -1, .Item(typeName).ToString & "円", "---").ToString
+                                        rap = IIf(Not IsDBNull(.Item(typeName)) AndAlso CDbl(.Item(typeName)) <> -1, .Item(typeName).ToString & "円", "---").ToString
                                         If .Item(typeName).ToString = "0" Then
                                             rap = IIf(cIniString.Config.intSyohiyouZero <> 0, cIniString.Config.strSyohiyouZero, Format(CInt(.Item(typeName).ToString), "###,##0") & "円").ToString
                                         End If
@@ -968,11 +968,10 @@ Partial Public Class clsMailCreate
 
                                     Case Else
 
-                                        ' Names on this list get no value. If one is a column of
-                                        ' the row, its placeholder is replaced by an empty string,
-                                        ' otherwise it stays in the text. Any other name must be a
-                                        ' column: Columns(typeName) is Nothing otherwise, reading
-                                        ' DataType throws, and the outer Catch logs and rethrows.
+                                        ' Names on this list, and names that are no column, get
+                                        ' no value. If one is a column of the row, its placeholder
+                                        ' is replaced by an empty string, otherwise it stays in the
+                                        ' text.
                                         ' "間取?" matches 間取 plus exactly one character, and "*単位"
                                         ' matches any name ending in 単位.
                                         If typeName Like "写真*" Or typeName Like "物件情報更新" Or typeName Like "沿線番号*" Or typeName Like "沿線表示番号*" Or _
@@ -980,7 +979,7 @@ Partial Public Class clsMailCreate
                                            typeName Like "*単位" Or typeName Like "動画" Or typeName Like "間取?" Or typeName Like "種目コード" Or _
                                            typeName Like "特色コード" Or typeName Like "特選コード" Or typeName Like "画像コード" Or typeName Like "元付業者No" Or _
                                            typeName Like "客付業者No" Or typeName Like "間取番号" Or typeName Like "種別" Or typeName Like "仲介手数料" Or _
-                                           typeName Like "仲介手数料単位" Then
+                                           typeName Like "仲介手数料単位" Or Not dtData.Columns.Contains(typeName) Then
 
                                         ElseIf dtData.Columns(typeName).DataType Is System.Type.GetType("System.Int16") Or _
                                            dtData.Columns(typeName).DataType Is System.Type.GetType("System.Int32") Or _

@@ -78,14 +78,17 @@ Partial Public Class clsMailCreate : Implements IDisposable
 
         If strTikuDate <> "" Then
             intYear = Left(strTikuDate, 4)
-            ' Years up to 1988 count from 1925 and later years from 1988, so 1985 becomes 昭和60
-            ' and 1995 becomes 平成07; the "00" format pads to two digits.
+            ' Years up to 1988 count from 1925, up to 2018 from 1988 and later years from 2018, so
+            ' 1985 becomes 昭和60, 1995 平成07 and 2020 令和02; the "00" format pads to two digits.
             If intYear <= 1988 Then
                 strRet = "昭和"
                 intNen = intYear - 1925
-            Else
+            ElseIf intYear <= 2018 Then
                 strRet = "平成"
                 intNen = intYear - 1988
+            Else
+                strRet = "令和"
+                intNen = intYear - 2018
             End If
 
             If Len(strTikuDate) >= 5 Then
@@ -230,7 +233,7 @@ Partial Public Class clsMailCreate : Implements IDisposable
             intRoom = 1
         End If
 
-        intMadori = CInt(MadoriNum.ToString.Substring(MadoriNum.ToString.Length - 2, 2))
+        intMadori = MadoriNum Mod 100
 
         drTemp = cSendData.DtMadori.Select("間取番号 = " & intMadori)
 
@@ -344,7 +347,7 @@ Partial Public Class clsMailCreate : Implements IDisposable
         If FlrNum = 0 Then
             strRet = ""
         ElseIf Left(FlrNum.ToString, 1) = "-" Then
-            strRet = "B" & (CInt(FlrNum.ToString.Substring(1)) * -1).ToString
+            strRet = "B" & CInt(FlrNum.ToString.Substring(1)).ToString
         Else
             strRet = FlrNum
         End If

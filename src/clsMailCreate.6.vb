@@ -162,7 +162,7 @@ Partial Public Class clsMailCreate
                                     ' is five characters long, hence the +5.
                                     Pointl = rsRule.Item("固定条件").ToString.IndexOf(" ==> ")
 
-                                    If Pointl <> 0 Then
+                                    If Pointl > 0 Then
 
                                         strTarget = rsRule.Item("固定条件").ToString.Substring(0, Pointl)
                                         strDate = rsRule.Item("固定条件").ToString.Substring(Pointl + 5)

@@ -271,10 +271,9 @@ Partial Public Class clsMailCreate
                             firstDate = sendDate
                         End If
                         lastDate = sendDate
-                        ' This holds the ステップNo of the last step row, which is the highest number
-                        ' because of the ORDER BY. It is not the number of rows inserted, and it
-                        ' is shown in the memo as the step total.
-                        maxCnt = stepCnt
+                        ' The number of step rows inserted so far, shown in the memo as the step
+                        ' total.
+                        maxCnt = serialNo
                     End If
 
                     ' Each step counts from the previous step's send date, not from the start
@@ -375,7 +374,7 @@ Partial Public Class clsMailCreate
                     ' "." does not cross "\n", so only that line is replaced. Enrolling the same
                     ' scenario again rewrites its summary instead of adding a second one.
                     ' Regex.Escape lets a scenario name contain regex characters.
-                    reg = New Regex("(\n?" & Regex.Escape(changestring) & ".*\n?)", RegexOptions.IgnoreCase)
+                    reg = New Regex("(\r?\n?" & Regex.Escape(changestring) & ".*\n?)", RegexOptions.IgnoreCase)
                     If reg.IsMatch(strTemp) = True Then
                         strTemp = reg.Replace(strTemp, vbCrLf & addstring & vbCrLf)
                     Else

@@ -118,6 +118,23 @@ Public Class SendTests
         Assert.StartsWith("B201|98,000円|---|2008年07月", Fill("201"))
         ' no such property: the text stays as it was
         Assert.Equal(keys, Fill("999"))
+
+        ' a basement floor; an expense group the property has no row in; a name that is no column,
+        ' which goes with the other leftover keys
+        Execute("Data", "UPDATE T_取扱物件 SET 階 = -2 WHERE 物件番号 = 103; INSERT INTO Q_諸費用1 VALUES (101, '清掃費', 15000)")
+        keys = "[[ %Number% ]]|[[ %階/階迄/階建% ]]|[[ %諸費用名1% ]]|[[ %諸費用額1% ]]|[[ %未登録項目% ]]"
+        Assert.Equal("B103|B2／2|---|---|", Fill("103"))
+        Assert.Equal("B101|3／10|清掃費|15000円|", Fill("101"))
+    End Sub
+
+    <Fact>
+    Public Sub HopeConditions_GiveOneDigitLayoutsAndTheCurrentEra()
+        ResetData()
+        Execute("Data", "INSERT INTO B_間取マスタ VALUES (1, 'R', 0); UPDATE 顧客希望管理 SET 間取min = 1, 築年月min = '2020/05', 築年月max = '2018/12' WHERE 顧客番号 = 1")
+        Dim mail As clsMailCreate = Prepare("A01")
+        Dim hope As Object = CallPrivate(mail, "KBreadSet", Query("Data", "SELECT * FROM 顧客マスタ WHERE 顧客番号 = 1").Rows(0))
+
+        Assert.Equal("1R～2LDK|令和02年05月～平成30年12月", CallPrivate(mail, "GetKibouData", "[[ %希望間取% ]]|[[ %希望築年月% ]]", hope, 0))
     End Sub
 
     <Fact>
