@@ -164,7 +164,7 @@ Partial Public Class clsMailCreate
                                                             IIf(CInt(.Item("公開オプション")) = 2, "kaiin/", _
                                                             IIf(CInt(.Item("公開オプション")) = 1, "mail/", "")).ToString & _
                                                             "syousai/" & strSrcFolder & "/" & .Item("物件番号").ToString & _
-                                                            IIf(CInt(.Item("種別")) = 0, "ssi.html", "dat.html").ToString
+                                                            IIf(CInt(.Item("種別")) = S_KYOJUU, "ssi.html", "dat.html").ToString
                                                 Case 1
                                                     ' The PhHtml page is linked only when Cellular is 1,
                                                     ' and for option 2 only when PhDescriptionPageMake
@@ -191,7 +191,7 @@ Partial Public Class clsMailCreate
                                                     IIf(CInt(.Item("公開オプション")) = 2, "kaiin/", _
                                                     IIf(CInt(.Item("公開オプション")) = 1, "mail/", "")).ToString & _
                                                     "syousai/" & strSrcFolder & "/" & CStr(.Item("物件番号")) & _
-                                                    IIf(CInt(.Item("種別")) = 0, "ssi.html", "dat.html").ToString & _
+                                                    IIf(CInt(.Item("種別")) = S_KYOJUU, "ssi.html", "dat.html").ToString & _
                                                     " target=""_blank"">詳細</A></FONT></TD>"
 
                                         Else
@@ -518,7 +518,7 @@ Partial Public Class clsMailCreate
 
                             Case "[[ %面積(坪)% ]]"
                                 'PC/携帯
-                                rap = IIf(Val(.Item("面積㎡")) <> 0, VBVarOmit(Val(.Item("面積㎡")) * 0.3025!, 2) & "坪", "---").ToString
+                                rap = IIf(Val(.Item("面積㎡")) <> 0, VBVarOmit(Val(.Item("面積㎡")) * FUJITUBO, 2) & "坪", "---").ToString
                             Case "[[ %保証会社詳細% ]]"
                                 'PC/携帯
                                 If Val(.Item("保証会社利用").ToString) = 3 Or Val(.Item("保証会社利用").ToString) = 1 Then
@@ -629,7 +629,7 @@ Partial Public Class clsMailCreate
                                     Case "契約タイプ"
 
                                         'PC/携帯
-                                        If Val(.Item("種別").ToString) <> 2 Then
+                                        If Val(.Item("種別").ToString) <> P_PARKING Then
                                             ' Any value other than "0", including empty, is shown
                                             ' as 定期借家. 種別 2 gets "---" for every contract field
                                             ' here.
@@ -640,7 +640,7 @@ Partial Public Class clsMailCreate
                                     Case "契約更新期間"
 
                                         'PC/携帯
-                                        If Val(.Item("種別").ToString) <> 2 Then
+                                        If Val(.Item("種別").ToString) <> P_PARKING Then
                                             If .Item("契約タイプ").ToString = "1" Then
                                                 ' This is only for 契約タイプ "1". For example, 2 years
                                                 ' and 6 months give "2年6ヶ月". When both are zero the
@@ -656,7 +656,7 @@ Partial Public Class clsMailCreate
                                     Case "更新期間"
 
                                         'PC/携帯
-                                        If Val(.Item("種別").ToString) <> 2 Then
+                                        If Val(.Item("種別").ToString) <> P_PARKING Then
                                             If .Item("契約タイプ").ToString = "0" Then
                                                 rap = IIf(CInt(.Item(typeName).ToString) > 0, .Item(typeName).ToString & "年", "---").ToString
                                             Else
@@ -669,7 +669,7 @@ Partial Public Class clsMailCreate
                                     Case "更新料金"
 
                                         'PC/携帯
-                                        If Val(.Item("種別").ToString) <> 2 Then
+                                        If Val(.Item("種別").ToString) <> P_PARKING Then
                                             If .Item("契約タイプ").ToString = "0" Then
                                                 If .Item(typeName & "単位").ToString = "円" Then
                                                     ' Zero is accepted. For example, 1234567 gives
@@ -691,7 +691,7 @@ Partial Public Class clsMailCreate
                                     Case "めやす賃料"
 
                                         'PC/携帯
-                                        If Val(.Item("種別").ToString) <> 2 Then
+                                        If Val(.Item("種別").ToString) <> P_PARKING Then
                                             rap = IIf(CInt(.Item(typeName).ToString) > 0, Format(CInt(.Item(typeName).ToString), "###,###,##0円"), "---").ToString
 
                                             ' When めやす表示 is false the amount is hidden even if it
@@ -764,7 +764,7 @@ Partial Public Class clsMailCreate
 
                                     Case "坪賃料"
 
-                                        If Val(.Item("種別")) = 0 Then
+                                        If Val(.Item("種別")) = S_KYOJUU Then
                                             rap = "---"
                                         Else
                                             'PC/携帯
@@ -876,7 +876,7 @@ Partial Public Class clsMailCreate
                                         rap = IIf(rap = "", "---", rap).ToString
                                     Case "総戸数"
                                         'PC/携帯
-                                        If Val(.Item("種別").ToString) <> 2 Then
+                                        If Val(.Item("種別").ToString) <> P_PARKING Then
                                             rap = IIf(Val(.Item(typeName).ToString) <> 0, Val(.Item(typeName).ToString) & "戸", "---").ToString
                                         Else
                                             ' For 種別 2 the count is in 区画 instead of 戸.

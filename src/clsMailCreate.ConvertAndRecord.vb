@@ -177,7 +177,7 @@ Partial Public Class clsMailCreate : Implements IDisposable
         Dim drs As DataRow() = Nothing
 
         Select Case intSyubetu
-            Case Is <> 2
+            Case Is <> P_PARKING
                 drs = cSendData.DtSyumoku.Select("種別 = " & intSyubetu, "表示順 ASC")
                 If drs IsNot Nothing AndAlso drs.Length > 0 Then
                     strTochi = drs(0).Item("名称").ToString
@@ -200,7 +200,7 @@ Partial Public Class clsMailCreate : Implements IDisposable
                         strSyumoku = strTochi & "･" & strTatemono
                 End Select
 
-            Case 2
+            Case P_PARKING
                 ' For 種別 2 the code is ignored, and the text is 駐車場 only when blnParking is
                 ' set, otherwise empty.
                 If blnParking Then
@@ -252,7 +252,7 @@ Partial Public Class clsMailCreate : Implements IDisposable
 
         ' Converts square metres to tsubo and keeps two decimals by truncation: 100 gives
         ' 30.25, and 50 gives 15.12, not 15.13. Non-numeric text reads as 0.
-        strRet = VBVarOmit(Val(strMenseki) * 0.3025F, 2)
+        strRet = VBVarOmit(Val(strMenseki) * FUJITUBO, 2)
 
         Return strRet
 

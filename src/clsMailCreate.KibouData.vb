@@ -125,7 +125,7 @@ Partial Public Class clsMailCreate
                 End If
                 ' For 物件種別 2 the layout is always "---". Otherwise CInt needs an integer in 間取min
                 ' and 間取max, and a failed conversion is logged and rethrown by the Catch below.
-                If ms.lngSyubetu <> 2 Then
+                If ms.lngSyubetu <> P_PARKING Then
                     If CInt(dt.Rows(0)("間取min").ToString) >= 0 Then
                         ms.strMadori = ConvMadori(CInt(dt.Rows(0)("間取min").ToString))
                     Else
@@ -191,7 +191,7 @@ Partial Public Class clsMailCreate
                 End Select
 
                 ' Building age is likewise "---" for 物件種別 2, and a blank date counts as unset.
-                If ms.lngSyubetu <> 2 Then
+                If ms.lngSyubetu <> P_PARKING Then
                     ms.strTikuDate = ""
                     If Trim(dt.Rows(0)("築年月min").ToString) <> "" Then
                         ms.strTikuDate = TikuADDateKanjiConv(dt.Rows(0)("築年月min").ToString)
@@ -247,9 +247,10 @@ Partial Public Class clsMailCreate
         Dim Conv_Data As String 'bil変更用データ定義
         Dim schdata As String
         Dim strReturnText As String = strText
-        ' The counter runs from 5 through 43, and each Case number picks one placeholder. Numbers
-        ' with no Case leave schdata empty, so Replace returns the text unchanged on that pass.
-        Dim i As Integer = 5
+        ' The counter runs from ENUM_KEY_REQ_HEADBACK_COLOR through KEY_INDEX_END, and each Case
+        ' picks one placeholder. Values with no Case leave schdata empty, so Replace returns the
+        ' text unchanged on that pass.
+        Dim i As Integer = FIXED_KEY_INDEX.ENUM_KEY_REQ_HEADBACK_COLOR
 
         Do
             Conv_Data = ""
@@ -261,73 +262,73 @@ Partial Public Class clsMailCreate
             End If
 
             Select Case i
-                Case 26
+                Case FIXED_KEY_INDEX.ENUM_KEY_REQ_ITEM
                     schdata = FIXED_KEY_REQ_ITEM
                     Conv_Data = KibouStruct.strSyumoku
-                Case 27
+                Case FIXED_KEY_INDEX.ENUM_KEY_REQ_RAILWAY
                     schdata = FIXED_KEY_REQ_RAILWAY
                     Conv_Data = KibouStruct.strTrainName
-                Case 28
+                Case FIXED_KEY_INDEX.ENUM_KEY_REQ_STATION
                     schdata = FIXED_KEY_REQ_STATION
                     Conv_Data = KibouStruct.strStationName
-                Case 29
+                Case FIXED_KEY_INDEX.ENUM_KEY_REQ_BUS
                     schdata = FIXED_KEY_REQ_BUS
                     Conv_Data = KibouStruct.strBusChk
-                Case 30
+                Case FIXED_KEY_INDEX.ENUM_KEY_REQ_WALK
                     schdata = FIXED_KEY_REQ_WALK
                     ' Distance wins over walking time: the walk value is used only when
-                    ' strDistance is "---". Case 41 picks the header ("徒歩" or "距離") by the same
-                    ' test, so the two must stay in step.
+                    ' strDistance is "---". ENUM_KEY_REQ_WALK_HEADER picks the header ("徒歩" or
+                    ' "距離") by the same test, so the two must stay in step.
                     Conv_Data = CStr(IIf(KibouStruct.strDistance = "---", KibouStruct.strWalk, KibouStruct.strDistance))
-                Case 31
+                Case FIXED_KEY_INDEX.ENUM_KEY_REQ_ADDRESS
                     schdata = FIXED_KEY_REQ_ADDRESS
                     Conv_Data = KibouStruct.strAddress
-                Case 32
+                Case FIXED_KEY_INDEX.ENUM_KEY_REQ_PAY
                     schdata = FIXED_KEY_REQ_PAY
                     Conv_Data = KibouStruct.strPay
-                Case 33
+                Case FIXED_KEY_INDEX.ENUM_KEY_REQ_TUBOPAY
                     schdata = FIXED_KEY_REQ_TUBOPAY
                     Conv_Data = KibouStruct.strTuboPay
-                Case 34
+                Case FIXED_KEY_INDEX.ENUM_KEY_REQ_KAI
                     schdata = FIXED_KEY_REQ_KAI
                     Conv_Data = KibouStruct.strkai
-                Case 35
+                Case FIXED_KEY_INDEX.ENUM_KEY_REQ_TYPE
                     schdata = FIXED_KEY_REQ_TYPE
                     Conv_Data = KibouStruct.strType
-                Case 36
+                Case FIXED_KEY_INDEX.ENUM_KEY_REQ_MADORI
                     schdata = FIXED_KEY_REQ_MADORI
                     Conv_Data = KibouStruct.strMadori
-                Case 37
+                Case FIXED_KEY_INDEX.ENUM_KEY_REQ_AREA
                     schdata = FIXED_KEY_REQ_AREA
                     Conv_Data = KibouStruct.strMenseki
-                Case 38
+                Case FIXED_KEY_INDEX.ENUM_KEY_REQ_YEARSOFOLD
                     schdata = FIXED_KEY_REQ_YEARSOFOLD
                     Conv_Data = KibouStruct.strTikuDate
-                Case 39
+                Case FIXED_KEY_INDEX.ENUM_KEY_REQ_SYOUGAKU
                     schdata = FIXED_KEY_REQ_SYOUGAKU
                     Conv_Data = KibouStruct.strSyougaku
-                Case 40
+                Case FIXED_KEY_INDEX.ENUM_KEY_REQ_CHUUGAKU
                     schdata = FIXED_KEY_REQ_CHUUGAKU
                     Conv_Data = KibouStruct.strChuugaku
 
-                Case 42
+                Case FIXED_KEY_INDEX.ENUM_KEY_REQ_RANK
                     schdata = FIXED_KEY_REQ_RANK
                     Conv_Data = KibouStruct.strRank
 
-                Case 41
+                Case FIXED_KEY_INDEX.ENUM_KEY_REQ_WALK_HEADER
                     schdata = FIXED_KEY_REQ_WALK_HEADER
                     Conv_Data = IIf(KibouStruct.strDistance = "---", "徒歩", "距離").ToString
 
-                Case 15
+                Case FIXED_KEY_INDEX.ENUM_KEY_ENSEN_HEADER
                     schdata = FIXED_KEY_ENSEN_HEADER
                     Conv_Data = cIniString.Config.TrainNm
-                Case 16
+                Case FIXED_KEY_INDEX.ENUM_KEY_EKI_HEADER
                     schdata = FIXED_KEY_EKI_HEADER
                     Conv_Data = cIniString.Config.StationNm
-                Case 17
+                Case FIXED_KEY_INDEX.ENUM_KEY_NUM_HEADER
                     schdata = FIXED_KEY_NUM_HEADER
                     Conv_Data = IIf(cIniString.Config.BCodeMode = 0, "物件番号", "物件コード").ToString
-                Case 5
+                Case FIXED_KEY_INDEX.ENUM_KEY_REQ_HEADBACK_COLOR
                     ' Colour values are filled only for MailType 1, with "#" put before the
                     ' configured value. For any other mail type the colour keys are replaced by an
                     ' empty string, which removes them from the text.
@@ -335,29 +336,29 @@ Partial Public Class clsMailCreate
                         Conv_Data = "#" & cIniString.Config.EkiTitle
                     End If
                     schdata = FIXED_KEY_REQ_HEADBACK_COLOR
-                Case 6
+                Case FIXED_KEY_INDEX.ENUM_KEY_REQ_BACK_COLOR
                     If MailType = 1 Then
                         Conv_Data = "#" & cIniString.Config.EkiOddLine
                     End If
                     schdata = FIXED_KEY_REQ_BACK_COLOR
-                Case 9
+                Case FIXED_KEY_INDEX.ENUM_KEY_REQ_HEADFONT_COLOR
                     If MailType = 1 Then
                         Conv_Data = "#" & cIniString.Config.EkiTitleFont
                     End If
                     schdata = FIXED_KEY_REQ_HEADFONT_COLOR
-                Case 10
+                Case FIXED_KEY_INDEX.ENUM_KEY_REQ_FONT_COLOR
                     If MailType = 1 Then
                         Conv_Data = "#" & cIniString.Config.EkiOddLineFont
                     End If
                     schdata = FIXED_KEY_REQ_FONT_COLOR
-                Case 11
+                Case FIXED_KEY_INDEX.ENUM_KEY_MAIL
                     schdata = FIXED_KEY_MAIL
                     Conv_Data = cIniString.Config.Email
             End Select
 
             strReturnText = Replace(strReturnText, schdata, Conv_Data)
             i = i + 1
-        Loop While i <= 43
+        Loop While i <= FIXED_KEY_INDEX.KEY_INDEX_END
 
         ' Keys that none of the cases above handle are passed on to RePlaceDaedFixedKey.
         strReturnText = RePlaceDaedFixedKey(strReturnText)

@@ -496,18 +496,18 @@ Partial Public Class clsMailCreate
                 Exit Do
             End If
 
-            ' Only the listed ctr values name a key. Cases 19, 21 and 23 do so only for HTML, so
-            ' in text mail those keys survive until RePlaceDaedFixedKey removes them.
+            ' Only the listed ctr values name a key. The three header cases do so only for HTML,
+            ' so in text mail those keys survive until RePlaceDaedFixedKey removes them.
             Select Case ctr
-                Case 0
+                Case FIXED_KEY_INDEX.ENUM_KEY_TITLE
                     'ダイレクトメール名
                     Before = CustRow("氏名").ToString()
                     Buff = FIXED_KEY_TITLE
-                Case 1
+                Case FIXED_KEY_INDEX.ENUM_KEY_REQEST
                     '希望条件タイトル
                     Before = ""
                     Buff = FIXED_KEY_REQEST
-                Case 2
+                Case FIXED_KEY_INDEX.ENUM_KEY_PARTS
                     '物件情報
                     For i = 0 To DtEstate.Rows.Count - 1
                         ' GetFixedKeyFromText runs on the parts template before each row is
@@ -516,47 +516,47 @@ Partial Public Class clsMailCreate
                         Before = Before & GetBukkenFieldData(TemplateParts, DtEstate.Rows(i)("物件番号").ToString, i + 1, MailCategory, SendType, MailType)
                     Next
                     Buff = FIXED_KEY_PARTS
-                Case 3
+                Case FIXED_KEY_INDEX.ENUM_KEY_PARTS_HEADBACK_COLOR
                     If MailType = 1 Then
                         ' The config holds colours without '#', for example "FFCC00" becomes
                         ' "#FFCC00". Text mail gets an empty string, so the key is removed.
                         Before = "#" & Me.cIniString.Config.EkiTitle
                     End If
                     Buff = FIXED_KEY_PARTS_HEADBACK_COLOR
-                Case 7
+                Case FIXED_KEY_INDEX.ENUM_KEY_PARTS_HEADFONT_COLOR
                     If MailType = 1 Then
                         Before = "#" & Me.cIniString.Config.EkiTitleFont
                     End If
                     Buff = FIXED_KEY_PARTS_HEADFONT_COLOR
-                Case 11
+                Case FIXED_KEY_INDEX.ENUM_KEY_MAIL
                     Buff = FIXED_KEY_MAIL
                     Before = Me.cIniString.Config.Email
-                Case 13
+                Case FIXED_KEY_INDEX.ENUM_KEY_SEND
                     Buff = FIXED_KEY_SEND
-                Case 14
+                Case FIXED_KEY_INDEX.ENUM_KEY_SEND_FORM
                     Buff = FIXED_KEY_SEND_FORM
-                Case 15
+                Case FIXED_KEY_INDEX.ENUM_KEY_ENSEN_HEADER
                     Buff = FIXED_KEY_ENSEN_HEADER
                     Before = Me.cIniString.Config.TrainNm
-                Case 16
+                Case FIXED_KEY_INDEX.ENUM_KEY_EKI_HEADER
                     Buff = FIXED_KEY_EKI_HEADER
                     Before = Me.cIniString.Config.StationNm
-                Case 17
+                Case FIXED_KEY_INDEX.ENUM_KEY_NUM_HEADER
                     Buff = FIXED_KEY_NUM_HEADER
                     ' BCodeMode 0 labels the column 物件番号. Any other value labels it 物件コード.
                     Before = IIf(Me.cIniString.Config.BCodeMode = 0, "物件番号", "物件コード").ToString()
 
-                Case 19
+                Case FIXED_KEY_INDEX.ENUM_KEY_SYOUSAI_HEADER
                     If MailType = 1 Then
                         Buff = FIXED_KEY_SYOUSAI_HEADER
                         Before = "<TH align=""middle""><FONT color=""#" & Me.cIniString.Config.EkiTitleFont & """ size=""2"">詳細</FONT></TH>"
                     End If
-                Case 21
+                Case FIXED_KEY_INDEX.ENUM_KEY_DYN_HEADER
                     If MailType = 1 Then
                         Buff = FIXED_KEY_DYN_HEADER
                         Before = "<TH align=""middle""><FONT color=""#" & Me.cIniString.Config.EkiTitleFont & """ size=""2"">詳細</FONT></TH>"
                     End If
-                Case 23
+                Case FIXED_KEY_INDEX.ENUM_KEY_SMF_HEADER
                     If MailType = 1 Then
                         Buff = FIXED_KEY_SMF_HEADER
                         Before = "<TH align=""middle""><FONT color=""#" & Me.cIniString.Config.EkiTitleFont & """ size=""2"">スマートフォン</FONT></TH>"
@@ -571,7 +571,7 @@ Partial Public Class clsMailCreate
             ctr = ctr + 1
 
 
-        Loop While ctr <= 25
+        Loop While ctr <= FIXED_KEY_INDEX.KEY_INDEX_MIDDLE
 
         Template = Me.RePlaceDaedFixedKey(Template)
 

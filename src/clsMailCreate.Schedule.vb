@@ -434,13 +434,13 @@ Partial Public Class clsMailCreate
             ' The new text goes first, then CRLF and the history held in CustRow, so the latest
             ' entry is on top. Any change made to 接客履歴 after CustRow was read is overwritten.
             strSql = "UPDATE 顧客マスタ" & cIniString.SelectNumString _
-                    & " SET 接客履歴 = '" & (strHistory & Chr(13) & Chr(10) & CustRow.Item("接客履歴").ToString).Replace("'", "''") _
+                    & " SET 接客履歴 = '" & (strHistory & vbCrLf & CustRow.Item("接客履歴").ToString).Replace("'", "''") _
                     & "' WHERE 顧客番号 = " & CustRow.Item("顧客番号").ToString
 
             blnWrite = clsDB.UpdateData(Cn, strSql)
             ' CustRow keeps the written history, so a second entry in the same run (帯送信, then
             ' 変更送信) goes on top of the first instead of replacing it.
-            CustRow.Item("接客履歴") = strHistory & Chr(13) & Chr(10) & CustRow.Item("接客履歴").ToString
+            CustRow.Item("接客履歴") = strHistory & vbCrLf & CustRow.Item("接客履歴").ToString
 
             Return blnWrite
 
