@@ -145,19 +145,19 @@ Partial Public Class clsMailCreate
         ' send and then the change send, then writes the totals and the per-customer failure
         ' lists.
         Dim cnt As Integer = 0
-        Dim ErrCount As Integer = 0
-        Dim ValidationCount As Integer = 0
-        Dim SuccCount As Integer = 0
+        Dim NoAddressCount As Integer = 0
+        Dim SendErrCount As Integer = 0
+        Dim PcSuccCount As Integer = 0
 #End Region
-        Dim ErrValidationCount As Integer = 0
-        Dim SucMailCount As Integer = 0
-        Dim ErrMailCount As Integer = 0
-        Dim ReValidationCount As Integer = 0
-        Dim ReErrValidationCount As Integer = 0
-        Dim ReSucMailCount As Integer = 0
-        Dim ReErrMailCount As Integer = 0
+        Dim NoDataCount As Integer = 0
+        Dim PhSuccCount As Integer = 0
+        Dim DataErrCount As Integer = 0
+        Dim ReSendErrCount As Integer = 0
+        Dim ReNoDataCount As Integer = 0
+        Dim RePhSuccCount As Integer = 0
+        Dim ReDataErrCount As Integer = 0
 
-        Dim NoPc As Integer = 0
+        Dim RePcSuccCount As Integer = 0
 
         Dim ErrCellular As Integer = 0                  '携帯のみ失敗
         Dim ReErrCellular As Integer = 0                '携帯のみ変更送信失敗
@@ -236,29 +236,27 @@ Partial Public Class clsMailCreate
                         ' and PhOnly count only their own side. The reason codes follow the
                         ' summary labels: 1 is a data update error after sending, 2 a send
                         ' failure, 3 no data to send, and 6 means PC sent but mobile failed.
-                        ' ValidationCount is reported as the send failure total and ErrMailCount
-                        ' as the data update error total.
                         Select Case ErrLevel
                             Case clsMailCreate.ErrLevel.NoErr
-                                SuccCount += 1
-                                SucMailCount += 1
+                                PcSuccCount += 1
+                                PhSuccCount += 1
                             Case clsMailCreate.ErrLevel.DataErr
-                                ErrMailCount += 1
+                                DataErrCount += 1
                                 ' CInt throws on a non-numeric customer number. That exception
                                 ' ends StartProc before any summary log or DB total is written.
                                 dtResult.Rows.Add(CInt(row("顧客番号").ToString), row("氏名").ToString, 1, 1)
                             Case clsMailCreate.ErrLevel.ServerErr
-                                ValidationCount += 1
+                                SendErrCount += 1
                                 dtResult.Rows.Add(CInt(row("顧客番号").ToString), row("氏名").ToString, 1, 2)
                             Case clsMailCreate.ErrLevel.NoSend
-                                ErrValidationCount += 1
+                                NoDataCount += 1
                                 dtResult.Rows.Add(CInt(row("顧客番号").ToString), row("氏名").ToString, 1, 3)
                             Case clsMailCreate.ErrLevel.PcOnly
-                                SuccCount += 1
+                                PcSuccCount += 1
                             Case clsMailCreate.ErrLevel.PhOnly
-                                SucMailCount += 1
+                                PhSuccCount += 1
                             Case clsMailCreate.ErrLevel.ErrCellular
-                                SuccCount += 1
+                                PcSuccCount += 1
                                 ErrCellular += 1
 
                                 dtResult.Rows.Add(CInt(row("顧客番号").ToString), row("氏名").ToString, 1, 6)
@@ -280,35 +278,35 @@ Partial Public Class clsMailCreate
                         cIniString.Config.SendCategory3 = 1 Or cIniString.Config.SendCategory4 = 1) Then
                         'メール作成
                         ErrLevel = CreateMailSend(row, SendMail, SendCellular, 1)
-                        ' Same mapping as the 帯 send, but with type 2 and the separate NoPc and Re
-                        ' counters, so the two sends never share totals.
+                        ' Same mapping as the 帯 send, but with type 2 and the separate Re counters,
+                        ' so the two sends never share totals.
                         Select Case ErrLevel
                             Case clsMailCreate.ErrLevel.NoErr
-                                NoPc += 1
-                                ReSucMailCount += 1
+                                RePcSuccCount += 1
+                                RePhSuccCount += 1
                             Case clsMailCreate.ErrLevel.DataErr
-                                ReErrMailCount += 1
+                                ReDataErrCount += 1
                                 dtResult.Rows.Add(CInt(row("顧客番号").ToString), row("氏名").ToString, 2, 1)
                             Case clsMailCreate.ErrLevel.ServerErr
-                                ReValidationCount += 1
+                                ReSendErrCount += 1
                                 dtResult.Rows.Add(CInt(row("顧客番号").ToString), row("氏名").ToString, 2, 2)
                             Case clsMailCreate.ErrLevel.NoSend
-                                ReErrValidationCount += 1
+                                ReNoDataCount += 1
                                 dtResult.Rows.Add(CInt(row("顧客番号").ToString), row("氏名").ToString, 2, 3)
                             Case clsMailCreate.ErrLevel.PcOnly
-                                NoPc += 1
+                                RePcSuccCount += 1
                             Case clsMailCreate.ErrLevel.PhOnly
-                                ReSucMailCount += 1
+                                RePhSuccCount += 1
                             Case clsMailCreate.ErrLevel.ErrCellular
-                                NoPc += 1
+                                RePcSuccCount += 1
                                 ReErrCellular += 1
                                 dtResult.Rows.Add(CInt(row("顧客番号").ToString), row("氏名").ToString, 2, 6)
                         End Select
                     End If
                 Else
-                    ErrCount += 1
+                    NoAddressCount += 1
 
-                    ' Customers with no usable address are counted in ErrCount and listed with
+                    ' Customers with no usable address are counted in NoAddressCount and listed with
                     ' type 0 and reason -1. No send is attempted for them.
                     dtResult.Rows.Add(CInt(row("顧客番号").ToString), row("氏名").ToString, 0, -1)
                 End If
@@ -323,35 +321,35 @@ Partial Public Class clsMailCreate
             ' send, not customers: a NoErr result adds one to both the PC and the mobile total.
             cLog.WriteLog("【StartProc】" & _
                           "[送信対象顧客数：" & cSendData.DtCust.Rows.Count & "]" & _
-                          "[アドレス無：" & ErrCount & "]" & _
-                          "[帯送信成功(PC)：" & SuccCount & "]" & _
-                          "[帯送信成功(携帯)：" & SucMailCount & "]" & _
+                          "[アドレス無：" & NoAddressCount & "]" & _
+                          "[帯送信成功(PC)：" & PcSuccCount & "]" & _
+                          "[帯送信成功(携帯)：" & PhSuccCount & "]" & _
                           "[携帯のみ失敗：" & ErrCellular & "]" & _
-                          "[帯送信失敗：" & ValidationCount & "]" & _
-                          "[帯送信データ無：" & ErrValidationCount & "]" & _
-                          "[帯データ更新エラー：" & ErrMailCount & "]" & _
-                          "[変更送信成功(PC)：" & NoPc & "]" & _
-                          "[変更送信成功(携帯)：" & ReSucMailCount & "]" & _
+                          "[帯送信失敗：" & SendErrCount & "]" & _
+                          "[帯送信データ無：" & NoDataCount & "]" & _
+                          "[帯データ更新エラー：" & DataErrCount & "]" & _
+                          "[変更送信成功(PC)：" & RePcSuccCount & "]" & _
+                          "[変更送信成功(携帯)：" & RePhSuccCount & "]" & _
                           "[携帯のみ失敗：" & ReErrCellular & "]" & _
-                          "[変更送信失敗：" & ReValidationCount & "]" & _
-                          "[変更送信データ無：" & ReErrValidationCount & "]" & _
-                          "[変更データ更新エラー：" & ReErrMailCount & "]")
+                          "[変更送信失敗：" & ReSendErrCount & "]" & _
+                          "[変更送信データ無：" & ReNoDataCount & "]" & _
+                          "[変更データ更新エラー：" & ReDataErrCount & "]")
 
             Using opw As New clsLog("SendResultSimple.txt", True)
                 opw.WriteResult("[送信対象顧客数　　　：" & cSendData.DtCust.Rows.Count & "]", False)
-                opw.WriteResult("[アドレス無　　　　　：" & ErrCount & "]", False)
-                opw.WriteResult("[帯送信成功(PC)　　　：" & SuccCount & "]", False)
-                opw.WriteResult("[帯送信成功(携帯)　　：" & SucMailCount & "]", False)
+                opw.WriteResult("[アドレス無　　　　　：" & NoAddressCount & "]", False)
+                opw.WriteResult("[帯送信成功(PC)　　　：" & PcSuccCount & "]", False)
+                opw.WriteResult("[帯送信成功(携帯)　　：" & PhSuccCount & "]", False)
                 opw.WriteResult("[携帯のみ失敗　　　　：" & ErrCellular & "]", False)
-                opw.WriteResult("[帯送信失敗　　　　　：" & ValidationCount & "]", False)
-                opw.WriteResult("[帯送信データ無　　　：" & ErrValidationCount & "]", False)
-                opw.WriteResult("[帯データ更新エラー　：" & ErrMailCount & "]", False)
-                opw.WriteResult("[変更送信成功(PC)　　：" & NoPc & "]", False)
-                opw.WriteResult("[変更送信成功(携帯)　：" & ReSucMailCount & "]", False)
+                opw.WriteResult("[帯送信失敗　　　　　：" & SendErrCount & "]", False)
+                opw.WriteResult("[帯送信データ無　　　：" & NoDataCount & "]", False)
+                opw.WriteResult("[帯データ更新エラー　：" & DataErrCount & "]", False)
+                opw.WriteResult("[変更送信成功(PC)　　：" & RePcSuccCount & "]", False)
+                opw.WriteResult("[変更送信成功(携帯)　：" & RePhSuccCount & "]", False)
                 opw.WriteResult("[携帯のみ失敗　　　　：" & ReErrCellular & "]", False)
-                opw.WriteResult("[変更送信失敗　　　　：" & ReValidationCount & "]", False)
-                opw.WriteResult("[変更送信データ無　　：" & ReErrValidationCount & "]", False)
-                opw.WriteResult("[変更データ更新エラー：" & ReErrMailCount & "]", False)
+                opw.WriteResult("[変更送信失敗　　　　：" & ReSendErrCount & "]", False)
+                opw.WriteResult("[変更送信データ無　　：" & ReNoDataCount & "]", False)
+                opw.WriteResult("[変更データ更新エラー：" & ReDataErrCount & "]", False)
             End Using
 
             ' Each section is written only when it has rows, so an empty category leaves no
@@ -440,10 +438,10 @@ Partial Public Class clsMailCreate
             ' 1. Failure counts stay in the text logs.
             If cIniString.Config.Logging = 1 Then
                 Dim Str As String = cIniString.UniqueName
-                clsDB.LogWrite(Str, "[帯送信成功(PC)：" & SuccCount & "]" & _
-                          "[帯送信成功(携帯)：" & SucMailCount & "]" & _
-                          "[変更送信成功(PC)：" & NoPc & "]" & _
-                          "[変更送信成功(携帯)：" & ReSucMailCount & "]")
+                clsDB.LogWrite(Str, "[帯送信成功(PC)：" & PcSuccCount & "]" & _
+                          "[帯送信成功(携帯)：" & PhSuccCount & "]" & _
+                          "[変更送信成功(PC)：" & RePcSuccCount & "]" & _
+                          "[変更送信成功(携帯)：" & RePhSuccCount & "]")
             End If
 
             If Not sender.CancellationPending = True And e.Cancel = True Then
