@@ -14,7 +14,7 @@ Partial Public Class clsMailCreate
         Dim Cn As OleDbConnection
         Dim SearchRs As DataTable
 
-        Dim lngDay As Integer
+        Dim lngRow As Integer
         Dim datInterval As DateInterval
         Dim wk As Integer
         Dim Pointl As Integer
@@ -83,7 +83,7 @@ Partial Public Class clsMailCreate
                     If Not SearchRs Is Nothing AndAlso SearchRs.Rows.Count > 0 Then
 
                         ' Each customer row gets its own date list, which is rebuilt from empty.
-                        For lngDay = 0 To SearchRs.Rows.Count - 1
+                        For lngRow = 0 To SearchRs.Rows.Count - 1
                             ' ルールに合う月日の配列を作る
 
                             strDates = ""
@@ -169,27 +169,27 @@ Partial Public Class clsMailCreate
 
                                         Select Case strTarget
                                             Case "登録日"
-                                                strGetData = SearchRs.Rows(lngDay)("登録日").ToString & ""
+                                                strGetData = SearchRs.Rows(lngRow)("登録日").ToString & ""
                                             Case "売約日"
-                                                strGetData = SearchRs.Rows(lngDay)("売約日").ToString & ""
+                                                strGetData = SearchRs.Rows(lngRow)("売約日").ToString & ""
                                             Case "成約日"
-                                                strGetData = SearchRs.Rows(lngDay)("成約日").ToString & ""
+                                                strGetData = SearchRs.Rows(lngRow)("成約日").ToString & ""
                                             Case "最終メール送信日"
-                                                strGetData = SearchRs.Rows(lngDay)("最終メール送信日").ToString & ""
+                                                strGetData = SearchRs.Rows(lngRow)("最終メール送信日").ToString & ""
                                             Case "最終帯送信日"
-                                                strGetData = SearchRs.Rows(lngDay)("最終帯送信日").ToString & ""
+                                                strGetData = SearchRs.Rows(lngRow)("最終帯送信日").ToString & ""
                                             Case "最終図面送信日"
-                                                strGetData = SearchRs.Rows(lngDay)("最終図面送信日").ToString & ""
+                                                strGetData = SearchRs.Rows(lngRow)("最終図面送信日").ToString & ""
                                             Case "最終原紙送信日"
-                                                strGetData = SearchRs.Rows(lngDay)("最終原紙送信日").ToString & ""
+                                                strGetData = SearchRs.Rows(lngRow)("最終原紙送信日").ToString & ""
                                             Case "最終間取送信日"
-                                                strGetData = SearchRs.Rows(lngDay)("最終間取送信日").ToString & ""
+                                                strGetData = SearchRs.Rows(lngRow)("最終間取送信日").ToString & ""
                                             Case "最終写真送信日"
-                                                strGetData = SearchRs.Rows(lngDay)("最終写真送信日").ToString & ""
+                                                strGetData = SearchRs.Rows(lngRow)("最終写真送信日").ToString & ""
                                             Case "最終地図送信日"
-                                                strGetData = SearchRs.Rows(lngDay)("最終地図送信日").ToString & ""
+                                                strGetData = SearchRs.Rows(lngRow)("最終地図送信日").ToString & ""
                                             Case "最終FAX送信日"
-                                                strGetData = SearchRs.Rows(lngDay)("最終FAX送信日").ToString & ""
+                                                strGetData = SearchRs.Rows(lngRow)("最終FAX送信日").ToString & ""
                                         End Select
 
                                         ' The offset is split at its first space, so "3 ヶ月後" gives
@@ -244,7 +244,7 @@ Partial Public Class clsMailCreate
                                 ' whatever they are, past dates included.
                                 If (vDates(wk) >= Format(thisDate, "yyyy/MM/dd") And vDates(wk) <= strMonth & "/" & strDay) Or CInt(rsRule.Item("種別")) = 2 Then
                                     '予定日の書き込み
-                                    SaveSchedul(rsRule, Cn, CInt(SearchRs.Rows(lngDay)("顧客番号")), vDates(wk), strBukkenNo)
+                                    SaveSchedul(rsRule, Cn, CInt(SearchRs.Rows(lngRow)("顧客番号")), vDates(wk), strBukkenNo)
                                 End If
                             Next
 
@@ -489,9 +489,7 @@ Partial Public Class clsMailCreate
                     scenarioId = CInt(row("シナリオID"))
                     duplicateFlg = CBool(row("重複登録"))
 
-                    ' CanSaveRuleStepmailData returns True when registration must be skipped, so
-                    ' scenario data is written only when it returns False.
-                    If Not CanSaveRuleStepmailData(Cn, customerNo, scenarioId, duplicateFlg) Then
+                    If Not MustSkipRuleStepmailData(Cn, customerNo, scenarioId, duplicateFlg) Then
 
                         scenarioName = row("シナリオ名").ToString
                         scenarioflg = CBool(row("配信フラグ"))
@@ -525,10 +523,10 @@ Partial Public Class clsMailCreate
     ''' the current 分割番号, unless that entry has 配信フラグ 2 and the scenario allows 重複登録. With no entry
     ''' it returns False and the customer is registered. Only the first matching row is checked.
     ''' </summary>
-    Private Function CanSaveRuleStepmailData(ByVal Cn As OleDbConnection, ByVal customerNo As Integer, ByVal scenarioId As Integer, ByVal duplicateflg As Boolean) As Boolean
+    Private Function MustSkipRuleStepmailData(ByVal Cn As OleDbConnection, ByVal customerNo As Integer, ByVal scenarioId As Integer, ByVal duplicateflg As Boolean) As Boolean
         Dim rtnflg As Boolean
         Dim searchRs As DataTable = Nothing
-        cLog.WriteLog("【CanSaveRuleStepmailData】")
+        cLog.WriteLog("【MustSkipRuleStepmailData】")
         Dim searchStr As String = String.Empty
 
         rtnflg = False
@@ -556,7 +554,7 @@ Partial Public Class clsMailCreate
             End If
 
         Catch ex As Exception
-            cLog.WriteLog("【CanSaveRuleStepmailData】" & ex.Message.ToString)
+            cLog.WriteLog("【MustSkipRuleStepmailData】" & ex.Message.ToString)
             Throw ex
 
         Finally

@@ -217,9 +217,9 @@ Partial Public Class clsMailCreate
         Dim serialNo As Integer = 1
         Dim sendDate As Date
         Dim rsRecord As DataRow
-        Dim stepCnt As Integer = 0
+        Dim stepNo As Integer = 0
+        Dim stepInterval As Integer = 0
         Dim stepUnit As Integer = 0
-        Dim stepTime As Integer = 0
         Dim sendHour As Integer = 0
         Dim isfirstcheck As Boolean = False
         Try
@@ -237,16 +237,16 @@ Partial Public Class clsMailCreate
                 tempCmd = Cn.CreateCommand
                 tempCmd.CommandType = CommandType.Text
                 For Each rsRecord In tempTable.Rows
-                    stepCnt = rsRecord("ステップNo")
-                    stepUnit = rsRecord("間隔")
-                    stepTime = rsRecord("間隔単位")
+                    stepNo = rsRecord("ステップNo")
+                    stepInterval = rsRecord("間隔")
+                    stepUnit = rsRecord("間隔単位")
                     sendHour = rsRecord("配信時間")
                     '間隔から日付を計算
-                    sendDate = GetStepIntervalDate(srcDate, stepUnit, stepTime, sendHour)
+                    sendDate = GetStepIntervalDate(srcDate, stepInterval, stepUnit, sendHour)
                     sql = "INSERT INTO 配信予定リスト (顧客リストID,シリアルNo,ステップNo,送信日時,送信済フラグ,分割番号,更新日時,更新者) VALUES (%顧客リストID%,%シリアルNo%,%ステップNo%,#%送信日時%#,FALSE,%分割番号%,#%更新日時%#,'%更新者%')"
                     sql = Replace(sql, "%顧客リストID%", custlistId.ToString)
                     sql = Replace(sql, "%シリアルNo%", serialNo.ToString)
-                    sql = Replace(sql, "%ステップNo%", stepCnt.ToString)
+                    sql = Replace(sql, "%ステップNo%", stepNo.ToString)
                     If isfirstcheck = True Then
                         sql = Replace(sql, "%送信日時%", sendDate.ToString("yyyy/MM/dd HH:mm:ss", System.Globalization.DateTimeFormatInfo.InvariantInfo))
                     Else
@@ -301,10 +301,9 @@ Partial Public Class clsMailCreate
     End Function
 
     ''' <summary>
-    ''' Arguments are used by position: the second is the interval amount, the third is the unit
-    ''' code (0 day, 1 week, 2 month, 3 year) and the fourth is the hour of day.
+    ''' stepUnit is the unit code of the interval: 0 day, 1 week, 2 month, 3 year.
     ''' </summary>
-    Public Function GetStepIntervalDate(ByVal srcDate As Date, ByVal stepCnt As Integer, ByVal stepUnit As Integer, ByVal stepTime As Integer) As Date
+    Public Function GetStepIntervalDate(ByVal srcDate As Date, ByVal stepInterval As Integer, ByVal stepUnit As Integer, ByVal sendHour As Integer) As Date
         Dim unitVal As String
         Dim ret As Date
         unitVal = String.Empty
@@ -327,7 +326,7 @@ Partial Public Class clsMailCreate
         ' The date is formatted to "yyyy/MM/dd" first, so any time of day on srcDate is dropped.
         ' The interval is added to that midnight and then the send hour is added. For example,
         ' interval 3 with unit 0 and hour 10 gives 10:00 three days after srcDate's date.
-        ret = DateAdd("h", stepTime, DateAdd(unitVal, stepCnt, Format(srcDate, "yyyy/MM/dd")))
+        ret = DateAdd("h", sendHour, DateAdd(unitVal, stepInterval, Format(srcDate, "yyyy/MM/dd")))
         Return ret
     End Function
     Public Function UpdateCustScheduleMemo(ByVal Cn As System.Data.OleDb.OleDbConnection, ByVal ruleNo As Integer, ByVal customerNo As Integer, ByVal scheduleNo As Integer, ByVal scenarioName As String, ByVal maxCnt As Integer, ByVal firstDate As Date, ByVal lastDate As Date) As Boolean
@@ -410,13 +409,11 @@ Partial Public Class clsMailCreate
     End Function
     Private Function ConvWareki(ByVal arg As Date) As String
 
-        Dim ConvWarekilocal As String = ""
-        Dim dtfi As System.Globalization.CultureInfo = New System.Globalization.CultureInfo("ja-JP", True)
+        Dim culture As System.Globalization.CultureInfo = New System.Globalization.CultureInfo("ja-JP", True)
 
-        dtfi.DateTimeFormat.Calendar = New System.Globalization.JapaneseCalendar()
+        culture.DateTimeFormat.Calendar = New System.Globalization.JapaneseCalendar()
         ' 和暦年
-        ConvWarekilocal = arg.ToString("ggyy年", dtfi)
-        Return ConvWarekilocal
+        Return arg.ToString("ggyy年", culture)
     End Function
 
     ' IDisposable
