@@ -107,7 +107,7 @@ Public Class clsLog
             fsLog = File.Create(System.Windows.Forms.Application.StartupPath & "\" & Me.LogFile)
             If Not fsLog Is Nothing Then
                 fsLog.Close()
-                CType(fsLog, IDisposable).Dispose()
+                fsLog.Dispose()
             End If
         Catch
             LogFileCreate = False
@@ -130,7 +130,7 @@ Public Class clsLog
             Finally
                 If Not sr Is Nothing Then
                     sr.Close()
-                    CType(sr, IDisposable).Dispose()
+                    sr.Dispose()
                 End If
             End Try
             Return True
@@ -159,7 +159,7 @@ Public Class clsLog
             Finally
                 If Not sw Is Nothing Then
                     sw.Close()
-                    CType(sw, IDisposable).Dispose()
+                    sw.Dispose()
                 End If
             End Try
         Catch ex As Exception
@@ -190,7 +190,7 @@ Public Class clsLog
             Finally
                 If Not sw Is Nothing Then
                     sw.Close()
-                    CType(sw, IDisposable).Dispose()
+                    sw.Dispose()
                 End If
             End Try
         Catch ex As Exception

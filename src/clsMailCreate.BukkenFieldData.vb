@@ -406,8 +406,8 @@ Partial Public Class clsMailCreate
                                         ' This assumes 引渡年月 holds the month at characters 6–7 and
                                         ' a season code in its last two characters, as in
                                         ' "yyyy/MM/xx".
-                                        strMonth = deDay.ToString.Substring(5, 2)
-                                        strSeason = DaysGetSeason(deDay.ToString.Substring(deDay.Length - 2, 2))
+                                        strMonth = deDay.Substring(5, 2)
+                                        strSeason = DaysGetSeason(deDay.Substring(deDay.Length - 2, 2))
                                         deNm = ConvWareki(CDate(deDay)) & strMonth & "月" & strSeason
                                     End If
                                 End If

@@ -6,7 +6,6 @@ Partial Public Class clsMailCreate : Implements IDisposable
 
     Private Function GetRoad(ByRef Dt As DataTable, No As Integer) As String '道路関連文字列の作成
 
-        Dim strRet As String
         Dim strTemp As String
         Dim strDirection As String = ""
         Dim strMenen As String = ""
@@ -31,9 +30,7 @@ Partial Public Class clsMailCreate : Implements IDisposable
         ' all-empty result becomes "---".
         strTemp = strDirection & strMenen & strShubetu & strIchiShitei & strSessyu
 
-        strRet = IIf(strTemp <> "", strTemp, "---").ToString
-
-        Return strRet
+        Return IIf(strTemp <> "", strTemp, "---").ToString
 
     End Function
 
@@ -142,13 +139,9 @@ Partial Public Class clsMailCreate : Implements IDisposable
 
     Private Function DetailPageFolder(ByVal BukkenNo As Long) As String
 
-        Dim strRet As String
-
         ' Integer division groups property numbers in blocks of 5000: 4999 gives "0" and 12345
         ' gives "2".
-        strRet = BukkenNo \ 5000
-
-        Return strRet
+        Return BukkenNo \ 5000
 
     End Function
 
@@ -170,7 +163,6 @@ Partial Public Class clsMailCreate : Implements IDisposable
     End Function
 
     Private Function GetStrSyumoku(intSyubetu As Integer, strSyumokuCode As String, Optional blnParking As Boolean = False) As String
-        Dim strRet As String
         Dim strTochi As String = ""
         Dim strTatemono As String = ""
         Dim strSyumoku As String = ""
@@ -209,9 +201,7 @@ Partial Public Class clsMailCreate : Implements IDisposable
 
         End Select
 
-        strRet = strSyumoku
-
-        Return strRet
+        Return strSyumoku
 
     End Function
 
@@ -248,13 +238,9 @@ Partial Public Class clsMailCreate : Implements IDisposable
 
     Private Function ConvTuboMenseki(ByVal strMenseki As String) As String '坪数に合わせたタグに変更する
 
-        Dim strRet As String = ""
-
         ' Converts square metres to tsubo and keeps two decimals by truncation: 100 gives
         ' 30.25, and 50 gives 15.12, not 15.13. Non-numeric text reads as 0.
-        strRet = VBVarOmit(Val(strMenseki) * FUJITUBO, 2)
-
-        Return strRet
+        Return VBVarOmit(Val(strMenseki) * FUJITUBO, 2)
 
     End Function
 
@@ -596,18 +582,9 @@ Partial Public Class clsMailCreate : Implements IDisposable
 
     Public Function SchedulRequest(strSelectField As String, strCustNo As String, strCustName As String, Optional strNo As String = "", Optional blnWarning As Boolean = False) As Boolean
 
-        Dim Cn As OleDbconnection = Nothing
-        Dim strCnt As String = ""
-        Dim strInput As String = ""
-        Dim strField As String
-        Dim strTable As String = ""
+        Dim Cn As OleDbConnection = Nothing
         Dim strSession As String
-        Dim strSessionEnd As String
-        Dim strWhere As String
-        Dim i, j, ret As Integer
-        Dim Dt As DataTable = Nothing
-        Dim Drs As DataTable = Nothing
-        Dim DataDelete As String
+        Dim i, j As Integer
         Dim WorkBoolean As Boolean
         Dim dtmNow As DateTime = Now
         Dim RuleDt As DataTable = Nothing
@@ -637,7 +614,6 @@ Partial Public Class clsMailCreate : Implements IDisposable
 
                             'マスタに該当の紐づけがある場合は、選択された条件のリストを展開する
                             strSession = Format(dtmNow, "yyyy/MM")
-                            strSessionEnd = Format(DateAdd("M", 1, Format(dtmNow, "yyyy/MM/dd")), "yyyy/MM")
 
                             For j = 0 To SchedulDt.Rows.Count - 1
                                 ' Every schedule row is expanded from the current month, given
@@ -674,14 +650,6 @@ Partial Public Class clsMailCreate : Implements IDisposable
             If RuleDt IsNot Nothing Then
                 RuleDt.Dispose()
                 RuleDt = Nothing
-            End If
-            If Dt IsNot Nothing Then
-                Dt.Dispose()
-                Dt = Nothing
-            End If
-            If Drs IsNot Nothing Then
-                Drs.Dispose()
-                Drs = Nothing
             End If
             If SchedulDt IsNot Nothing Then
                 SchedulDt.Dispose()

@@ -31,8 +31,6 @@ Partial Public Class clsMailCreate
         Dim dt As DataTable
         Dim r() As DataRow
 
-        Dim rtnMS As MATCH_KIBOUHTML_STRUCT
-
         ' Set to Nothing so the Finally blocks can test them even when OpenDB throws.
         con = Nothing
         dt = Nothing
@@ -219,7 +217,6 @@ Partial Public Class clsMailCreate
                 ms.strChuugaku = IIf(Not dt.Rows(0)("中学校区").ToString = "", dt.Rows(0)("中学校区").ToString, "---").ToString
             End If
 
-            rtnMS = ms
         Catch ex As Exception
             cLog.WriteLog("【KBreadSet】" & ex.Message.ToString)
             Throw
@@ -231,7 +228,7 @@ Partial Public Class clsMailCreate
             End If
         End Try
 
-        Return rtnMS
+        Return ms
     End Function
 
     '============================================================
@@ -377,7 +374,6 @@ Partial Public Class clsMailCreate
     Private Function GetFixedKeyFromText(ByVal strText As String) As Boolean
         ' Cleared first so that m_MatchKey stays Nothing, and the function returns False, when the
         ' text holds no key.
-        m_MatchKey = Nothing
         m_MatchKey = Nothing
 
         Dim objRegExp As Regex

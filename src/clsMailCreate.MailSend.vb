@@ -30,7 +30,7 @@ Partial Public Class clsMailCreate
                     If Not SortExpression = "" Then
                         SortExpression = SortExpression & ", "
                     End If
-                    SortExpression = SortExpression & "T_取扱物件." & SortColumn.ToString.Trim & " " & cIniString.Config.SortMode
+                    SortExpression = SortExpression & "T_取扱物件." & SortColumn.Trim & " " & cIniString.Config.SortMode
                 Next
                 If Not SortExpression = "" Then
                     ' Rows are always grouped by 希望番号 first, and 物件番号 DESC breaks remaining ties.
@@ -360,17 +360,13 @@ Partial Public Class clsMailCreate
 
     '半角カナを全角に置換する
     Private Function ReplacingProhibitionWord(ByRef word As String) As String
-        Dim Result As String = String.Empty
         ' ISO-2022-JP, used for every part, has no half-width katakana. Each run in U+FF61 to
         ' U+FF9F is therefore widened, and the whole run is converted at once.
-        Result = Regex.Replace(word, "[\uFF61-\uFF9F]+", New MatchEvaluator(AddressOf HarfKanaReplacer))
-        Return Result
+        Return Regex.Replace(word, "[\uFF61-\uFF9F]+", New MatchEvaluator(AddressOf HarfKanaReplacer))
     End Function
 
     Private Function HarfKanaReplacer(ByVal m As Match) As String
-        Dim Result As String = m.ToString()
-        Result = StrConv(Result, VbStrConv.Wide, 0)
-        Return Result
+        Return StrConv(m.ToString(), VbStrConv.Wide, 0)
     End Function
 
     Private Sub AddAddresses(ByVal MailAddresses As Dart.PowerTCP.SecureMail.MailAddresses, ByVal AddressList As String)

@@ -76,8 +76,8 @@ Partial Public Class clsMailCreate
                               & IIf(strSelectCustNo <> "", " AND 顧客番号=" & strCustNo, "").ToString
 
                     ' Turns * wildcards next to a quote into %, so '*abc*' becomes '%abc%'.
-                    strRuleSQL = strRuleSQL.ToString.Replace("'*", "'%")
-                    strRuleSQL = strRuleSQL.ToString.Replace("*'", "%'")
+                    strRuleSQL = strRuleSQL.Replace("'*", "'%")
+                    strRuleSQL = strRuleSQL.Replace("*'", "%'")
                     SearchRs = clsDB.GetDataFromSql(Cn, strRuleSQL)
 
                     If Not SearchRs Is Nothing AndAlso SearchRs.Rows.Count > 0 Then
@@ -95,7 +95,7 @@ Partial Public Class clsMailCreate
 
                                 Case 0 ' 週指定
 
-                                    strRuleDate = CStr(strMonth) & "/01"
+                                    strRuleDate = strMonth & "/01"
 
                                     ' Moves forward from the 1st to the month's first Sunday.
                                     Do Until Weekday(CDate(strRuleDate)) = vbSunday
@@ -154,7 +154,7 @@ Partial Public Class clsMailCreate
                                     Next
 
                                 Case 1 ' 日付指定
-                                    strDates = CStr(strMonth) & "/" & Format(CInt(rsRule.Item("指定日").ToString), "00")
+                                    strDates = strMonth & "/" & Format(CInt(rsRule.Item("指定日").ToString), "00")
 
                                 Case 2 ' 項目指定
 

@@ -118,13 +118,11 @@ Partial Public Class clsMailCreate
 
         cLog.WriteLog("【SaveCustomer】")
         Dim tempCmd As OleDbCommand = Nothing
-        Dim tempTable As DataTable = Nothing
         Dim insertsql As String = String.Empty
         Dim ret As Boolean
         Dim custlistId As Integer = 0
         Dim startdate As Date = Nothing
         Dim isstartdate As Boolean = False
-        Dim iresult As String = String.Empty
         Dim tempCmd2 As OleDbCommand = Nothing
         Dim maxCnt As Integer
         Dim firstDate As Date
@@ -198,10 +196,6 @@ Partial Public Class clsMailCreate
             End If
             If tempCmd2 IsNot Nothing Then
                 tempCmd2.Dispose()
-            End If
-            If tempTable IsNot Nothing Then
-                tempTable.Dispose()
-                tempTable = Nothing
             End If
         End Try
         Return ret
@@ -305,7 +299,6 @@ Partial Public Class clsMailCreate
     ''' </summary>
     Public Function GetStepIntervalDate(ByVal srcDate As Date, ByVal stepInterval As Integer, ByVal stepUnit As Integer, ByVal sendHour As Integer) As Date
         Dim unitVal As String
-        Dim ret As Date
         unitVal = String.Empty
 
         ' Any other unit code leaves unitVal empty, and DateAdd rejects an empty interval.
@@ -326,8 +319,7 @@ Partial Public Class clsMailCreate
         ' The date is formatted to "yyyy/MM/dd" first, so any time of day on srcDate is dropped.
         ' The interval is added to that midnight and then the send hour is added. For example,
         ' interval 3 with unit 0 and hour 10 gives 10:00 three days after srcDate's date.
-        ret = DateAdd("h", sendHour, DateAdd(unitVal, stepInterval, Format(srcDate, "yyyy/MM/dd")))
-        Return ret
+        Return DateAdd("h", sendHour, DateAdd(unitVal, stepInterval, Format(srcDate, "yyyy/MM/dd")))
     End Function
     Public Function UpdateCustScheduleMemo(ByVal Cn As System.Data.OleDb.OleDbConnection, ByVal ruleNo As Integer, ByVal customerNo As Integer, ByVal scheduleNo As Integer, ByVal scenarioName As String, ByVal maxCnt As Integer, ByVal firstDate As Date, ByVal lastDate As Date) As Boolean
 
