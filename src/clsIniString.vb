@@ -333,7 +333,7 @@ Public Class clsIniString
             ReadIni = ret.ToString()
         Catch e As Exception
             ' If cLog is Nothing, this line throws out of ReadIni.
-            Me.cLog.WriteLog("【ReadIni】" & e.Message.ToString())
+            Me.cLog.WriteLog("【ReadIni】" & e.Message)
             ReadIni = ""
         End Try
 
@@ -346,7 +346,7 @@ Public Class clsIniString
             ' is caught and returns -1. A missing key yields Defaults.
             ReadIni = CInt(GetPrivateProfileInt(SectionName, KeyName, Defaults, FileName))
         Catch e As Exception
-            Me.cLog.WriteLog("【ReadIni】" & e.Message.ToString())
+            Me.cLog.WriteLog("【ReadIni】" & e.Message)
             ReadIni = -1
         End Try
     End Function
@@ -360,7 +360,7 @@ Public Class clsIniString
             WritePrivateProfileString(SectionName, KeyName, Param, FileName)
             WriteIni = True
         Catch e As Exception
-            Me.cLog.WriteLog("【WriteIni】" & e.Message.ToString())
+            Me.cLog.WriteLog("【WriteIni】" & e.Message)
             WriteIni = False
         End Try
 
@@ -534,7 +534,7 @@ Public Class clsIniString
             Return True
 
         Catch e As Exception
-            Me.cLog.WriteLog("【GetIni】" & e.Message.ToString())
+            Me.cLog.WriteLog("【GetIni】" & e.Message)
             Return False
         End Try
 

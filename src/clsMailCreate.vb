@@ -453,7 +453,7 @@ Partial Public Class clsMailCreate
             ' and any summary step after the point of failure was not written.
             StartProc = True
         Catch ex As Exception
-            cLog.WriteLog("【StartProc】" & ex.Message.ToString)
+            cLog.WriteLog("【StartProc】" & ex.Message)
             StartProc = False
             Exit Try
         End Try
@@ -495,7 +495,7 @@ Partial Public Class clsMailCreate
                         Failed(SendType) = True
                     End If
                 Catch ex As Exception
-                    cLog.WriteLog("【CreateMailSend】" & ex.Message.ToString)
+                    cLog.WriteLog("【CreateMailSend】" & ex.Message)
                     Failed(SendType) = True
                 End Try
             Next
@@ -513,7 +513,7 @@ Partial Public Class clsMailCreate
                         UpCustHistory(CustRow, Format(Now, "yyyy/MM/dd") & " 自動変更送信 " & strBukkenNo)
                     End If
                 Catch ex As Exception
-                    cLog.WriteLog("【CreateMailSend】" & ex.Message.ToString)
+                    cLog.WriteLog("【CreateMailSend】" & ex.Message)
                     DataErr = True
                 End Try
             End If

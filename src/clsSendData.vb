@@ -50,7 +50,7 @@ Public Class clsSendData : Implements IDisposable
 
             Return True
         Catch ex As Exception
-            cLog.WriteLog("【Initialize】" + ex.Message.ToString)
+            cLog.WriteLog("【Initialize】" + ex.Message)
             ' After an exception every table is cleared, so callers see Nothing rather than
             ' partial data. When a step returns False without an exception, tables loaded before
             ' it stay set.
@@ -79,7 +79,7 @@ Public Class clsSendData : Implements IDisposable
             If Me.DtCust Is Nothing Then Return False
             Return True
         Catch ex As Exception
-            cLog.WriteLog("【GetCust】" + ex.Message.ToString)
+            cLog.WriteLog("【GetCust】" + ex.Message)
             If Me.DtCust IsNot Nothing Then Me.DtCust.Dispose() : Me.DtCust = Nothing
             Return False
         Finally
@@ -96,7 +96,7 @@ Public Class clsSendData : Implements IDisposable
 
             Return True
         Catch ex As Exception
-            cLog.WriteLog("【GetSendData】" + ex.Message.ToString)
+            cLog.WriteLog("【GetSendData】" + ex.Message)
             If Me.DtSendData IsNot Nothing Then Me.DtSendData.Dispose() : Me.DtSendData = Nothing
             Return False
         Finally
@@ -113,7 +113,7 @@ Public Class clsSendData : Implements IDisposable
 
             Return True
         Catch ex As Exception
-            cLog.WriteLog("【GetSyumokuName】" + ex.Message.ToString)
+            cLog.WriteLog("【GetSyumokuName】" + ex.Message)
             If Me.DtSyumoku IsNot Nothing Then Me.DtSyumoku.Dispose() : Me.DtSyumoku = Nothing
             Return False
         Finally
@@ -131,7 +131,7 @@ Public Class clsSendData : Implements IDisposable
             If Me.DtTrainStation Is Nothing Then Return False
             Return True
         Catch ex As Exception
-            cLog.WriteLog("【GetTrainStation】" + ex.Message.ToString)
+            cLog.WriteLog("【GetTrainStation】" + ex.Message)
             If Me.DtTrainStation IsNot Nothing Then Me.DtTrainStation.Dispose() : Me.DtTrainStation = Nothing
             Return False
         Finally
@@ -148,7 +148,7 @@ Public Class clsSendData : Implements IDisposable
             If Me.DtTrain Is Nothing Then Return False
             Return True
         Catch ex As Exception
-            cLog.WriteLog("【GetTrain】" + ex.Message.ToString)
+            cLog.WriteLog("【GetTrain】" + ex.Message)
             If Me.DtTrain IsNot Nothing Then Me.DtTrain.Dispose() : Me.DtTrain = Nothing
             Return False
         Finally
@@ -164,7 +164,7 @@ Public Class clsSendData : Implements IDisposable
             If Me.DtStation Is Nothing Then Return False
             Return True
         Catch ex As Exception
-            cLog.WriteLog("【GetStation】" + ex.Message.ToString)
+            cLog.WriteLog("【GetStation】" + ex.Message)
             If Me.DtStation IsNot Nothing Then Me.DtStation.Dispose() : Me.DtStation = Nothing
             Return False
         Finally
@@ -180,7 +180,7 @@ Public Class clsSendData : Implements IDisposable
             If Me.DtMadori Is Nothing Then Return False
             Return True
         Catch ex As Exception
-            cLog.WriteLog("【GetMadori】" + ex.Message.ToString)
+            cLog.WriteLog("【GetMadori】" + ex.Message)
             If Me.DtMadori IsNot Nothing Then Me.DtMadori.Dispose() : Me.DtMadori = Nothing
             Return False
         Finally
@@ -197,7 +197,7 @@ Public Class clsSendData : Implements IDisposable
             If DtAccount Is Nothing Then Return False
             Return True
         Catch ex As Exception
-            cLog.WriteLog("【GetAccount】" + ex.Message.ToString)
+            cLog.WriteLog("【GetAccount】" + ex.Message)
             If DtAccount IsNot Nothing Then Me.DtAccount.Dispose() : Me.DtAccount = Nothing
             Return False
         End Try
@@ -258,7 +258,7 @@ Public Class clsSendData : Implements IDisposable
             Return DtEstate
 
         Catch ex As Exception
-            cLog.WriteLog("【GetEstateFromCust】" + ex.Message.ToString)
+            cLog.WriteLog("【GetEstateFromCust】" + ex.Message)
             If DtEstate IsNot Nothing Then DtEstate.Dispose() : DtEstate = Nothing
             Return Nothing
         Finally
