@@ -1,7 +1,6 @@
 Imports System.Text.RegularExpressions
 
 Partial Public Class clsMailCreate
-    Implements IDisposable
 
 
     ''' <summary>
@@ -119,7 +118,7 @@ Partial Public Class clsMailCreate
         Catch ex As Exception
             ' Lookup failures are only logged here. The method goes on with no row and returns
             ' strText unchanged, unlike the replacement block below, which rethrows.
-            cLog.WriteLog("【GetBukkenFieldData】" & ex.Message.ToString)
+            cLog.WriteLog("【GetBukkenFieldData】" & ex.Message)
             If Not cnDB Is Nothing Then
                 clsDB.CloseDB(cnDB)
             End If
@@ -1047,7 +1046,7 @@ Partial Public Class clsMailCreate
             End If
 
         Catch ex As Exception
-            cLog.WriteLog("【GetBukkenFieldData】" & ex.Message.ToString)
+            cLog.WriteLog("【GetBukkenFieldData】" & ex.Message)
 
             ' Replacement errors propagate after logging. The Finally block still closes the
             ' connection and disposes the table.

@@ -1,7 +1,7 @@
 Imports System.Data.OleDb
 Imports Dart.PowerTCP.SecureMail
 
-Partial Public Class clsMailCreate : Implements IDisposable
+Partial Public Class clsMailCreate
 
 
     Private Function GetRoad(ByRef Dt As DataTable, No As Integer) As String '道路関連文字列の作成
@@ -53,7 +53,7 @@ Partial Public Class clsMailCreate : Implements IDisposable
         Catch ex As Exception
             ' Logged under 【GetbeforeKakaku】; a failure or a missing history row both yield
             ' "---".
-            cLog.WriteLog("【GetbeforeKakaku】" & ex.Message.ToString)
+            cLog.WriteLog("【GetbeforeKakaku】" & ex.Message)
             Return "---"
         Finally
             If Dt IsNot Nothing Then
@@ -268,7 +268,7 @@ Partial Public Class clsMailCreate : Implements IDisposable
         Catch ex As Exception
             ' Any failure, such as a value too large for Decimal, returns the unformatted
             ' value; it is logged under 【KBreadSet】.
-            cLog.WriteLog("【KBreadSet】" & ex.Message.ToString)
+            cLog.WriteLog("【KBreadSet】" & ex.Message)
             Return vValue.ToString
         End Try
 
@@ -466,7 +466,7 @@ Partial Public Class clsMailCreate : Implements IDisposable
             Ret = UpdateData(Cn, strSQL)
 
         Catch ex As Exception
-            cLog.WriteLog("【SendCust_Update】" & ex.Message.ToString)
+            cLog.WriteLog("【SendCust_Update】" & ex.Message)
             ' Logged and rethrown so the caller sees the failure; the connection is still
             ' closed in Finally.
             Throw
@@ -528,7 +528,7 @@ Partial Public Class clsMailCreate : Implements IDisposable
         Catch ex As Exception
             ' Failures are logged and not rethrown, so the caller goes on without knowing how
             ' many rows were written.
-            cLog.WriteLog("【SendDatabase_AddWrite】" & ex.Message.ToString)
+            cLog.WriteLog("【SendDatabase_AddWrite】" & ex.Message)
         Finally
             If Cn IsNot Nothing Then CloseDB(Cn)
         End Try
@@ -643,7 +643,7 @@ Partial Public Class clsMailCreate : Implements IDisposable
             End If
 
         Catch ex As Exception
-            cLog.WriteLog("【SchedulRequest】" & ex.Message.ToString)
+            cLog.WriteLog("【SchedulRequest】" & ex.Message)
             Return False
         Finally
             If Cn IsNot Nothing Then CloseDB(Cn)
@@ -679,7 +679,7 @@ Partial Public Class clsMailCreate : Implements IDisposable
             End If
 
         Catch ex As Exception
-            cLog.WriteLog("【GetActionInfo】" & ex.Message.ToString)
+            cLog.WriteLog("【GetActionInfo】" & ex.Message)
             Return ""
         Finally
             If Cn IsNot Nothing Then CloseDB(Cn)

@@ -4,7 +4,6 @@ Option Explicit On
 Imports System.Text.RegularExpressions
 
 Partial Public Class clsMailCreate
-    Implements IDisposable
 
 #Region "定数定義"
 
@@ -45,7 +44,7 @@ Partial Public Class clsMailCreate
             dt = clsDB.GetData(con, "顧客希望管理" & cIniString.SelectNumString & " WHERE 顧客番号=" & CustRow("顧客番号").ToString & _
              " AND 希望番号=" & cIniString.Config.CustHopeNum)
         Catch ex As Exception
-            cLog.WriteLog("【KBreadSet】" & ex.Message.ToString)
+            cLog.WriteLog("【KBreadSet】" & ex.Message)
             Return Nothing
         Finally
             ' The connection is closed before formatting starts. dt is already filled, so the rows
@@ -218,7 +217,7 @@ Partial Public Class clsMailCreate
             End If
 
         Catch ex As Exception
-            cLog.WriteLog("【KBreadSet】" & ex.Message.ToString)
+            cLog.WriteLog("【KBreadSet】" & ex.Message)
             Throw
         Finally
             ' dt is disposed even when formatting throws.
@@ -414,7 +413,7 @@ Partial Public Class clsMailCreate
             End If
 
         Catch ex As Exception
-            cLog.WriteLog("【GetFixedKeyFromText】" & ex.Message.ToString)
+            cLog.WriteLog("【GetFixedKeyFromText】" & ex.Message)
             Throw
         Finally
             objRegExp = Nothing

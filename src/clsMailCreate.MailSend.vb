@@ -1,7 +1,6 @@
 Imports System.Text.RegularExpressions
 
 Partial Public Class clsMailCreate
-    Implements IDisposable
 
     Private Function GetSendData(ByVal CustRow As DataRow, ByVal SendType As Integer, ByVal MailCategory As Integer) As DataTable
         Dim Dt As DataTable = Nothing
@@ -45,7 +44,7 @@ Partial Public Class clsMailCreate
             Return Dt
 
         Catch ex As Exception
-            cLog.WriteLog("【GetSendData】" & ex.Message.ToString)
+            cLog.WriteLog("【GetSendData】" & ex.Message)
             If Not Dt Is Nothing Then
                 Dt.Dispose()
                 Dt = Nothing
@@ -67,7 +66,7 @@ Partial Public Class clsMailCreate
             Return DtSend
 
         Catch ex As Exception
-            cLog.WriteLog("【GetEstateOfCust】" & ex.Message.ToString)
+            cLog.WriteLog("【GetEstateOfCust】" & ex.Message)
             Throw
         Finally
             ' The connection is closed before the caller uses the DataTable. The returned table
@@ -242,7 +241,7 @@ Partial Public Class clsMailCreate
                 Try
                     objMail.Store(fs)
                 Catch ex As Exception
-                    cLog.WriteLog("【MailSend】" & ex.Message.ToString)
+                    cLog.WriteLog("【MailSend】" & ex.Message)
                     Throw
                 Finally
                     If Not fs Is Nothing Then
@@ -280,7 +279,7 @@ Partial Public Class clsMailCreate
             MailSend = Me.SendResult
 
         Catch ex As Exception
-            cLog.WriteLog("【MailSend】" & ex.Message.ToString)
+            cLog.WriteLog("【MailSend】" & ex.Message)
             If Not objText Is Nothing Then
                 objText.Dispose()
                 objText = Nothing
@@ -305,7 +304,7 @@ Partial Public Class clsMailCreate
             ' Exceptions thrown by progress listeners are logged here and do not reach the send.
             RaiseEvent OneMailProgressChange(0, e.Length, e.Position)
         Catch ex As Exception
-            cLog.WriteLog("【Progress】" & ex.Message.ToString)
+            cLog.WriteLog("【Progress】" & ex.Message)
         End Try
     End Sub
     '送信進捗ゼロイベント宣言
@@ -316,8 +315,8 @@ Partial Public Class clsMailCreate
         cLog.WriteLog("【EndSend】[送信後]")
         '非同期送信エラー
         If Not e.Exception Is Nothing Then
-            cLog.WriteLog("【EndSend】[非同期送信エラー]" & e.Exception.Message.ToString)
-            Me.ResultWrite.WriteResult("[非同期送信エラー]" & vbCrLf & e.Exception.Message.ToString, True)
+            cLog.WriteLog("【EndSend】[非同期送信エラー]" & e.Exception.Message)
+            Me.ResultWrite.WriteResult("[非同期送信エラー]" & vbCrLf & e.Exception.Message, True)
             Me.SendResult = False
         End If
 
@@ -398,7 +397,7 @@ Partial Public Class clsMailCreate
             Return SendBukkenNo
 
         Catch ex As Exception
-            cLog.WriteLog("【GetSendBukkenNo】" & ex.Message.ToString)
+            cLog.WriteLog("【GetSendBukkenNo】" & ex.Message)
             SendBukkenNo = ""
             Return SendBukkenNo
         Finally
@@ -434,7 +433,7 @@ Partial Public Class clsMailCreate
             blnRtn = clsDB.UpdateData(CnMailSend, strSQL)
 
         Catch ex As Exception
-            cLog.WriteLog("【SaveMailData】" & ex.Message.ToString)
+            cLog.WriteLog("【SaveMailData】" & ex.Message)
             Throw
         Finally
             If Not CnMailSend Is Nothing Then

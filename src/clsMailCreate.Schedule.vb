@@ -3,7 +3,6 @@ Option Explicit On
 
 Imports System.Data.OleDb
 Partial Public Class clsMailCreate
-    Implements System.IDisposable
 
     ''' <summary>
     ''' strMonth must be "yyyy/MM". The year is its first four characters, the month its last two.
@@ -259,7 +258,7 @@ Partial Public Class clsMailCreate
         Catch ex As Exception
             ' Any exception ends the whole run. Deletions and entries already written stay in
             ' place.
-            cLog.WriteLog("【MakeCustSchedul】" & ex.Message.ToString)
+            cLog.WriteLog("【MakeCustSchedul】" & ex.Message)
         Finally
             If Not Cn Is Nothing Then
                 clsDB.CloseDB(Cn)
@@ -404,7 +403,7 @@ Partial Public Class clsMailCreate
             End If
 
         Catch ex As Exception
-            cLog.WriteLog("【SaveSchedul】" & ex.Message.ToString)
+            cLog.WriteLog("【SaveSchedul】" & ex.Message)
         Finally
             If Not GetRs Is Nothing Then
                 GetRs.Dispose()
@@ -445,7 +444,7 @@ Partial Public Class clsMailCreate
             Return blnWrite
 
         Catch ex As Exception
-            cLog.WriteLog("【UpCustHistory】" & ex.Message.ToString)
+            cLog.WriteLog("【UpCustHistory】" & ex.Message)
             Return False
         Finally
             If Not Cn Is Nothing Then
@@ -504,7 +503,7 @@ Partial Public Class clsMailCreate
             rtnFlg = True
 
         Catch ex As Exception
-            cLog.WriteLog("【SaveRuleStepmailRequest】" & ex.Message.ToString)
+            cLog.WriteLog("【SaveRuleStepmailRequest】" & ex.Message)
             Throw ex
         Finally
 
@@ -554,7 +553,7 @@ Partial Public Class clsMailCreate
             End If
 
         Catch ex As Exception
-            cLog.WriteLog("【MustSkipRuleStepmailData】" & ex.Message.ToString)
+            cLog.WriteLog("【MustSkipRuleStepmailData】" & ex.Message)
             Throw ex
 
         Finally
@@ -584,7 +583,7 @@ Partial Public Class clsMailCreate
             Return True
 
         Catch ex As Exception
-            cLog.WriteLog("【SaveRuleStepmailData】" & ex.Message.ToString)
+            cLog.WriteLog("【SaveRuleStepmailData】" & ex.Message)
             Throw ex
         End Try
 

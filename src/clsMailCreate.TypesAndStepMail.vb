@@ -2,7 +2,6 @@ Imports System.Data.OleDb
 Imports System.Text.RegularExpressions
 
 Partial Public Class clsMailCreate
-    Implements IDisposable
 
 #Region "メンバー定義"
     Public Enum ZERO_NOTATION_TYPE
@@ -188,7 +187,7 @@ Partial Public Class clsMailCreate
 
             ret = True
         Catch ex As Exception
-            cLog.WriteLog("【SaveCustomer】" & ex.Message.ToString)
+            cLog.WriteLog("【SaveCustomer】" & ex.Message)
             Throw ex
         Finally
             If tempCmd IsNot Nothing Then
@@ -280,7 +279,7 @@ Partial Public Class clsMailCreate
             End If
             ret = True
         Catch ex As Exception
-            cLog.WriteLog("【SaveSchedule】" & ex.Message.ToString)
+            cLog.WriteLog("【SaveSchedule】" & ex.Message)
             Throw ex
         Finally
             If tempCmd IsNot Nothing Then
@@ -386,7 +385,7 @@ Partial Public Class clsMailCreate
             End If
             ret = True
         Catch ex As Exception
-            cLog.WriteLog("【UpdateCustScheduleMemo】" & ex.Message.ToString)
+            cLog.WriteLog("【UpdateCustScheduleMemo】" & ex.Message)
             Throw ex
         Finally
             If tempCmd2 IsNot Nothing Then
