@@ -16,15 +16,15 @@ Partial Public Class clsMailCreate
         Dim lngRow As Integer
         Dim datInterval As DateInterval
         Dim wk As Integer
-        Dim Pointl As Integer
-        Dim sPoint As Integer
+        Dim intPos As Integer
+        Dim intWeek As Integer
         Dim N As Integer
 
         Dim blnWrite As Boolean
         Dim strDates As String
         Dim strRuleDate As String
         Dim strScheduldate As String
-        Dim strDate As String
+        Dim strOffset As String
         Dim strRuleSQL As String
         Dim strTarget As String
         Dim strDay As String
@@ -37,7 +37,7 @@ Partial Public Class clsMailCreate
         strDates = ""
         strRuleDate = ""
         strScheduldate = ""
-        strDate = ""
+        strOffset = ""
         strTarget = ""
         strDay = ""
         strGetData = ""
@@ -125,12 +125,12 @@ Partial Public Class clsMailCreate
                                             End If
 
                                             '当月指定スケジュールを配列に追加
-                                            For sPoint = 0 To 4
+                                            For intWeek = 0 To 4
 
                                                 ' Five weekly dates are built, and the fifth can
                                                 ' fall in the next month. The month-end check drops
                                                 ' it later.
-                                                strScheduldate = Format(DateAdd("d", 7 * sPoint, strRuleDate), "yyyy/MM/dd")
+                                                strScheduldate = Format(DateAdd("d", 7 * intWeek, strRuleDate), "yyyy/MM/dd")
 
                                                 If Format(CDate(strScheduldate), "dd") <= strDay Then
 
@@ -159,12 +159,12 @@ Partial Public Class clsMailCreate
 
                                     ' 固定条件 has the form "<date column> ==> <N> <unit>". The marker
                                     ' is five characters long, hence the +5.
-                                    Pointl = rsRule.Item("固定条件").ToString.IndexOf(" ==> ")
+                                    intPos = rsRule.Item("固定条件").ToString.IndexOf(" ==> ")
 
-                                    If Pointl > 0 Then
+                                    If intPos > 0 Then
 
-                                        strTarget = rsRule.Item("固定条件").ToString.Substring(0, Pointl)
-                                        strDate = rsRule.Item("固定条件").ToString.Substring(Pointl + 5)
+                                        strTarget = rsRule.Item("固定条件").ToString.Substring(0, intPos)
+                                        strOffset = rsRule.Item("固定条件").ToString.Substring(intPos + 5)
 
                                         Select Case strTarget
                                             Case "登録日"
@@ -193,9 +193,9 @@ Partial Public Class clsMailCreate
 
                                         ' The offset is split at its first space, so "3 ヶ月後" gives
                                         ' N = 3 with a month interval.
-                                        Pointl = strDate.IndexOf(" ")
-                                        N = CInt(strDate.Substring(0, Pointl))
-                                        Select Case strDate.Substring(Pointl + 1)
+                                        intPos = strOffset.IndexOf(" ")
+                                        N = CInt(strOffset.Substring(0, intPos))
+                                        Select Case strOffset.Substring(intPos + 1)
 
                                             Case "日後"
                                                 datInterval = DateInterval.Day
