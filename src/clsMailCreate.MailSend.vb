@@ -448,8 +448,8 @@ Partial Public Class clsMailCreate
                                   ByVal MailType As Integer, _
                                   ByVal MailCategory As Integer) As String
 
-        Dim Buff As String
-        Dim Before As String
+        Dim FixedKey As String
+        Dim Replacement As String
         Dim Template As String
         Dim TemplateTitle As String
         Dim TemplateParts As String
@@ -484,8 +484,8 @@ Partial Public Class clsMailCreate
 
         ctr = 0
         Do
-            Before = ""
-            Buff = ""
+            Replacement = ""
+            FixedKey = ""
             'キーのみを置換する
             If FixedKeyCheck(Template) = False Then
                 Exit Do
@@ -496,73 +496,73 @@ Partial Public Class clsMailCreate
             Select Case ctr
                 Case FIXED_KEY_INDEX.ENUM_KEY_TITLE
                     'ダイレクトメール名
-                    Before = CustRow("氏名").ToString()
-                    Buff = FIXED_KEY_TITLE
+                    Replacement = CustRow("氏名").ToString()
+                    FixedKey = FIXED_KEY_TITLE
                 Case FIXED_KEY_INDEX.ENUM_KEY_REQEST
                     '希望条件タイトル
-                    Before = ""
-                    Buff = FIXED_KEY_REQEST
+                    Replacement = ""
+                    FixedKey = FIXED_KEY_REQEST
                 Case FIXED_KEY_INDEX.ENUM_KEY_PARTS
                     '物件情報
                     For i = 0 To DtEstate.Rows.Count - 1
                         ' GetFixedKeyFromText runs on the parts template before each row is
                         ' filled, and GetBukkenFieldData relies on its result.
                         GetFixedKeyFromText(TemplateParts)
-                        Before = Before & GetBukkenFieldData(TemplateParts, DtEstate.Rows(i)("物件番号").ToString, i + 1, MailCategory, SendType, MailType)
+                        Replacement = Replacement & GetBukkenFieldData(TemplateParts, DtEstate.Rows(i)("物件番号").ToString, i + 1, MailCategory, SendType, MailType)
                     Next
-                    Buff = FIXED_KEY_PARTS
+                    FixedKey = FIXED_KEY_PARTS
                 Case FIXED_KEY_INDEX.ENUM_KEY_PARTS_HEADBACK_COLOR
                     If MailType = 1 Then
                         ' The config holds colours without '#', for example "FFCC00" becomes
                         ' "#FFCC00". Text mail gets an empty string, so the key is removed.
-                        Before = "#" & Me.cIniString.Config.EkiTitle
+                        Replacement = "#" & Me.cIniString.Config.EkiTitle
                     End If
-                    Buff = FIXED_KEY_PARTS_HEADBACK_COLOR
+                    FixedKey = FIXED_KEY_PARTS_HEADBACK_COLOR
                 Case FIXED_KEY_INDEX.ENUM_KEY_PARTS_HEADFONT_COLOR
                     If MailType = 1 Then
-                        Before = "#" & Me.cIniString.Config.EkiTitleFont
+                        Replacement = "#" & Me.cIniString.Config.EkiTitleFont
                     End If
-                    Buff = FIXED_KEY_PARTS_HEADFONT_COLOR
+                    FixedKey = FIXED_KEY_PARTS_HEADFONT_COLOR
                 Case FIXED_KEY_INDEX.ENUM_KEY_MAIL
-                    Buff = FIXED_KEY_MAIL
-                    Before = Me.cIniString.Config.Email
+                    FixedKey = FIXED_KEY_MAIL
+                    Replacement = Me.cIniString.Config.Email
                 Case FIXED_KEY_INDEX.ENUM_KEY_SEND
-                    Buff = FIXED_KEY_SEND
+                    FixedKey = FIXED_KEY_SEND
                 Case FIXED_KEY_INDEX.ENUM_KEY_SEND_FORM
-                    Buff = FIXED_KEY_SEND_FORM
+                    FixedKey = FIXED_KEY_SEND_FORM
                 Case FIXED_KEY_INDEX.ENUM_KEY_ENSEN_HEADER
-                    Buff = FIXED_KEY_ENSEN_HEADER
-                    Before = Me.cIniString.Config.TrainNm
+                    FixedKey = FIXED_KEY_ENSEN_HEADER
+                    Replacement = Me.cIniString.Config.TrainNm
                 Case FIXED_KEY_INDEX.ENUM_KEY_EKI_HEADER
-                    Buff = FIXED_KEY_EKI_HEADER
-                    Before = Me.cIniString.Config.StationNm
+                    FixedKey = FIXED_KEY_EKI_HEADER
+                    Replacement = Me.cIniString.Config.StationNm
                 Case FIXED_KEY_INDEX.ENUM_KEY_NUM_HEADER
-                    Buff = FIXED_KEY_NUM_HEADER
+                    FixedKey = FIXED_KEY_NUM_HEADER
                     ' BCodeMode 0 labels the column 物件番号. Any other value labels it 物件コード.
-                    Before = IIf(Me.cIniString.Config.BCodeMode = 0, "物件番号", "物件コード").ToString()
+                    Replacement = IIf(Me.cIniString.Config.BCodeMode = 0, "物件番号", "物件コード").ToString()
 
                 Case FIXED_KEY_INDEX.ENUM_KEY_SYOUSAI_HEADER
                     If MailType = 1 Then
-                        Buff = FIXED_KEY_SYOUSAI_HEADER
-                        Before = "<TH align=""middle""><FONT color=""#" & Me.cIniString.Config.EkiTitleFont & """ size=""2"">詳細</FONT></TH>"
+                        FixedKey = FIXED_KEY_SYOUSAI_HEADER
+                        Replacement = "<TH align=""middle""><FONT color=""#" & Me.cIniString.Config.EkiTitleFont & """ size=""2"">詳細</FONT></TH>"
                     End If
                 Case FIXED_KEY_INDEX.ENUM_KEY_DYN_HEADER
                     If MailType = 1 Then
-                        Buff = FIXED_KEY_DYN_HEADER
-                        Before = "<TH align=""middle""><FONT color=""#" & Me.cIniString.Config.EkiTitleFont & """ size=""2"">詳細</FONT></TH>"
+                        FixedKey = FIXED_KEY_DYN_HEADER
+                        Replacement = "<TH align=""middle""><FONT color=""#" & Me.cIniString.Config.EkiTitleFont & """ size=""2"">詳細</FONT></TH>"
                     End If
                 Case FIXED_KEY_INDEX.ENUM_KEY_SMF_HEADER
                     If MailType = 1 Then
-                        Buff = FIXED_KEY_SMF_HEADER
-                        Before = "<TH align=""middle""><FONT color=""#" & Me.cIniString.Config.EkiTitleFont & """ size=""2"">スマートフォン</FONT></TH>"
+                        FixedKey = FIXED_KEY_SMF_HEADER
+                        Replacement = "<TH align=""middle""><FONT color=""#" & Me.cIniString.Config.EkiTitleFont & """ size=""2"">スマートフォン</FONT></TH>"
                     End If
             End Select
 
 
-            ' Cases that leave Buff empty make this a no-op, because Replace with an empty search
-            ' string returns the text unchanged. Otherwise every occurrence of the key is
+            ' Cases that leave FixedKey empty make this a no-op, because Replace with an empty
+            ' search string returns the text unchanged. Otherwise every occurrence of the key is
             ' replaced.
-            Template = Replace(Template, Buff, Before)
+            Template = Replace(Template, FixedKey, Replacement)
             ctr = ctr + 1
 
 
@@ -575,15 +575,13 @@ Partial Public Class clsMailCreate
     End Function
 
     Private Function RePlaceDaedFixedKey(ByVal buf As String) As String
-        Dim Before As String
         Dim i As Integer
         '未使用キーの置換
         If Me.GetFixedKeyFromText(buf) Then '未使用キーが残っている
-            Before = ""
             ' m_MatchKey is read right after GetFixedKeyFromText(buf) returns True, so that call
             ' must leave the keys found in buf there.
             For i = 0 To UBound(Me.m_MatchKey)
-                buf = Replace(buf, Me.m_MatchKey(i), Before)
+                buf = Replace(buf, Me.m_MatchKey(i), "")
             Next
         End If
 
