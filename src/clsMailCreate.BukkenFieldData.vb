@@ -19,7 +19,7 @@ Partial Public Class clsMailCreate
         Dim dtOption As System.Data.DataTable = Nothing
         Dim strTable As String
         Dim strwhere As String
-        Dim strTable2 As String
+        Dim strFields As String
         Dim rap As String
         Dim tmpText As String
         Dim lngBukkenNo As Long
@@ -35,14 +35,14 @@ Partial Public Class clsMailCreate
         tmpText = strText
         strTable = ""
         strwhere = ""
-        strTable2 = ""
+        strFields = ""
 
         ' Each expense group is joined at most once (Exit For), whether its name key, its amount
         ' key or both appear in the template. These are LEFT JOINs, so a property with no row in
         ' a requested Q_諸費用n still yields its row, with that group's name and amount empty.
         For key = 0 To UBound(m_MatchKey)
             If (m_MatchKey(key) = "[[ %諸費用名1% ]]" Or m_MatchKey(key) = "[[ %諸費用額1% ]]") Then
-                strTable2 = ",Q_諸費用1.諸費用名1,Q_諸費用1.諸費用額1"
+                strFields = ",Q_諸費用1.諸費用名1,Q_諸費用1.諸費用額1"
                 strwhere = "LEFT JOIN Q_諸費用1 ON T_取扱物件.物件番号 = Q_諸費用1.諸費用物件番号1 "
                 Exit For
             End If
@@ -56,7 +56,7 @@ Partial Public Class clsMailCreate
                     strTable = "("
                     strwhere &= ") "
                 End If
-                strTable2 &= ",Q_諸費用2.諸費用名2,Q_諸費用2.諸費用額2 "
+                strFields &= ",Q_諸費用2.諸費用名2,Q_諸費用2.諸費用額2 "
                 strwhere &= "LEFT JOIN Q_諸費用2 ON T_取扱物件.物件番号 = Q_諸費用2.諸費用物件番号2 "
                 Exit For
             End If
@@ -67,7 +67,7 @@ Partial Public Class clsMailCreate
                     strTable &= "("
                     strwhere &= ") "
                 End If
-                strTable2 &= ",Q_諸費用3.諸費用名3,Q_諸費用3.諸費用額3"
+                strFields &= ",Q_諸費用3.諸費用名3,Q_諸費用3.諸費用額3"
                 strwhere &= "LEFT JOIN Q_諸費用3 ON T_取扱物件.物件番号 = Q_諸費用3.諸費用物件番号3 "
                 Exit For
             End If
@@ -78,7 +78,7 @@ Partial Public Class clsMailCreate
                     strTable &= "("
                     strwhere &= ") "
                 End If
-                strTable2 &= ",Q_諸費用4.諸費用名4,Q_諸費用4.諸費用額4"
+                strFields &= ",Q_諸費用4.諸費用名4,Q_諸費用4.諸費用額4"
                 strwhere &= "LEFT JOIN Q_諸費用4 ON T_取扱物件.物件番号 = Q_諸費用4.諸費用物件番号4 "
                 Exit For
             End If
@@ -95,7 +95,7 @@ Partial Public Class clsMailCreate
             cnDB = clsDB.OpenDB(False)
 
             If strwhere <> "" Then
-                dtData = clsDB.GetData(cnDB, "T_取扱物件.*" & strTable2, strTable & "T_取扱物件", strwhere & "WHERE T_取扱物件.物件番号=" & lngBukkenNo)
+                dtData = clsDB.GetData(cnDB, "T_取扱物件.*" & strFields, strTable & "T_取扱物件", strwhere & "WHERE T_取扱物件.物件番号=" & lngBukkenNo)
             Else
                 dtData = clsDB.GetData(cnDB, "T_取扱物件 WHERE 物件番号=" & lngBukkenNo)
             End If
@@ -110,7 +110,7 @@ Partial Public Class clsMailCreate
                     ' Every "取扱" in the select list, the FROM part and the join text becomes "不要",
                     ' so the same joins now key on the other table. For example, "T_取扱物件.物件番号"
                     ' becomes "T_不要物件.物件番号". The Q_諸費用n names hold no "取扱" and stay unchanged.
-                    dtData = clsDB.GetData(cnDB, "T_不要物件.*" & strTable2.Replace("取扱", "不要"), strTable.Replace("取扱", "不要") & "T_不要物件", strwhere.Replace("取扱", "不要") & "WHERE T_不要物件.物件番号=" & lngBukkenNo)
+                    dtData = clsDB.GetData(cnDB, "T_不要物件.*" & strFields.Replace("取扱", "不要"), strTable.Replace("取扱", "不要") & "T_不要物件", strwhere.Replace("取扱", "不要") & "WHERE T_不要物件.物件番号=" & lngBukkenNo)
                 Else
                     dtData = clsDB.GetData(cnDB, "T_不要物件 WHERE 物件番号=" & lngBukkenNo)
                 End If
